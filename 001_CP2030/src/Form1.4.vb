@@ -17,7 +17,7 @@ Partial Public Class Form1
         Me.REL_S.Visible = False
         Me.TOL_S.Visible = False
         Me.LIM_S.Visible = False
-        Me.AppPath = Directory.GetCurrentDirectory() & "\"
+        Me.AppPath = Directory.GetCurrentDirectory() & Path.DirectorySeparatorChar
         Me.ReDo = False
         Me.StartRecord = False
         Me.FUNC_B = False

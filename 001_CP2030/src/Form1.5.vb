@@ -92,6 +92,7 @@ instrument_ok:
             ' Needs three comma fields in idn_str. With fewer, the error is skipped and Instrument
             ' keeps its former value.
             Instrument = tmp(0) & " " & tmp(1) & ", S/N: " & tmp(2)
+            xxxxx.Text = Instrument
 
             'OK system99 set up
             If mado = "E128B" Then

@@ -309,7 +309,7 @@ UpDateAveTime:
 		If offset_lab.Text <> "-----" Then
 			' Splits "value unit" at the first space, e.g. "1.5 nF" gives "1.5 " and "nF".
 			adtxt = Mid(offset_lab.Text, 1, InStr(offset_lab.Text, " "))
-			txt_L = Right(offset_lab.Text, Len(offset_lab.Text) - InStr(offset_lab.Text, " "))
+			txt_L = VB.Right(offset_lab.Text, Len(offset_lab.Text) - InStr(offset_lab.Text, " "))
 			obj.Write(("""Relative:""" & comma & """" & adtxt & """" & comma & """" & txt_L & """" & Chr(13) & Chr(10)))
 		Else
 			obj.Write(("""Relative:""" & comma & """" & offset_lab.Text & """" & Chr(13) & Chr(10)))
@@ -317,7 +317,7 @@ UpDateAveTime:
 		
         If hilimit_lab.Text <> "-----" Then
             lothtxt = Mid(hilimit_lab.Text, 1, InStr(hilimit_lab.Text, " "))
-            txt_L = Right(hilimit_lab.Text, Len(hilimit_lab.Text) - InStr(hilimit_lab.Text, " "))
+            txt_L = VB.Right(hilimit_lab.Text, Len(hilimit_lab.Text) - InStr(hilimit_lab.Text, " "))
             obj.Write(("""" & Label17.Text & """" & comma & """" & lothtxt & """" & comma & """" & txt_L & """" & Chr(13) & Chr(10)))
         Else
             obj.Write(("""" & Label17.Text & """" & comma & """" & hilimit_lab.Text & """" & Chr(13) & Chr(10)))
@@ -327,7 +327,7 @@ UpDateAveTime:
             ' The TOL Range row is written as one field, not split into value and unit.
             If Label20.Text <> "TOL Range:" Then
                 tolrangetxt = Mid(lolimit_lab.Text, 1, InStr(lolimit_lab.Text, " "))
-                txt_L = Right(lolimit_lab.Text, Len(lolimit_lab.Text) - InStr(lolimit_lab.Text, " "))
+                txt_L = VB.Right(lolimit_lab.Text, Len(lolimit_lab.Text) - InStr(lolimit_lab.Text, " "))
                 obj.Write(("""" & Label20.Text & """" & comma & """" & tolrangetxt & """" & comma & """" & txt_L & """" & Chr(13) & Chr(10)))
             Else
                 obj.Write(("""" & Label20.Text & """" & comma & """" & lolimit_lab.Text & """" & Chr(13) & Chr(10)))

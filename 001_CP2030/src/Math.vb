@@ -172,8 +172,8 @@ Module Math
 
         On Error Resume Next
         ' Existing semicolons are treated as separators just like spaces.
-        str = Replace(str, " ", ";")
-        str = Replace(str, ";", Chr(34) & sepstr & Chr(34))
+        str = Strings.Replace(str, " ", ";")
+        str = Strings.Replace(str, ";", Chr(34) & sepstr & Chr(34))
         ' An empty str still yields sepstr followed by an empty quoted pair.
         SplitText = sepstr & Chr(34) & str & Chr(34)
 

@@ -6,8 +6,8 @@ Module TimerModule
     Public Sub WaitSecond(ByVal stop_time As Double)
         'Stall for stop_time seconds
         On Error Resume Next
-        stop_time = stop_time + Timer
-        While stop_time >= Timer
+        stop_time = stop_time + DateAndTime.Timer
+        While stop_time >= DateAndTime.Timer
             ' Pumps messages during the wait, so event handlers can run before this returns.
             System.Windows.Forms.Application.DoEvents()
         End While
