@@ -172,7 +172,12 @@ Err_OpenPort:
 	Private Sub MU_Index_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MU_Index.Click
 		On Error Resume Next
 		box = True
-		System.Diagnostics.Process.Start(AppPath & "HELP.chm")
+		' Mono starts no viewer for a data file itself, so on Unix the desktop's opener is asked.
+		If Path.DirectorySeparatorChar = "/"c Then
+			System.Diagnostics.Process.Start("xdg-open", """" & AppPath & "HELP.chm""")
+		Else
+			System.Diagnostics.Process.Start(AppPath & "HELP.chm")
+		End If
 	End Sub
 	
 	

@@ -88,11 +88,15 @@ Friend NotInheritable Class Harness
     ''' text is given; for a file dialog, fileName is typed first. Returns the box's title.
     ''' </summary>
     Public Function Answering(ByVal button As String, ByVal action As Action, Optional ByVal fileName As String = Nothing) As String
+        Return Answering(Form, button, action, fileName)
+    End Function
+
+    Public Shared Function Answering(ByVal owner As System.Windows.Forms.Form, ByVal button As String, ByVal action As Action, Optional ByVal fileName As String = Nothing) As String
         Dim seen As String = Nothing
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
                                    For Each box As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToArray()
-                                       If box Is Form OrElse Not box.Visible Then Continue For
+                                       If box Is owner OrElse Not box.Visible Then Continue For
                                        Dim controls As List(Of Control) = All(box)
                                        If fileName IsNot Nothing Then
                                            For Each c As Control In controls.Where(Function(x) TypeOf x Is ComboBox AndAlso CType(x, ComboBox).DropDownStyle = ComboBoxStyle.DropDown)
@@ -135,6 +139,11 @@ Friend NotInheritable Class Harness
         GetType(CP_2030.Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Form, value)
     End Sub
 
+    Public Sub StopMeter()
+        meter.Kill()
+        meter.WaitForExit()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Form IsNot Nothing Then
             Form.Timer1.Enabled = False
@@ -144,10 +153,7 @@ Friend NotInheritable Class Harness
         End If
         Environment.SetEnvironmentVariable("COM1", Nothing)
         Directory.SetCurrentDirectory(oldFolder)
-        Try
-            meter.Kill()
-        Catch ex As InvalidOperationException
-        End Try
+        If Not meter.HasExited Then StopMeter()
         meter.Dispose()
         Directory.Delete(Folder, True)
     End Sub

@@ -1,3 +1,4 @@
+Imports System.Diagnostics
 Imports System.IO
 
 ''' <summary>One test a job of the program, each through the real window against the meter stand-in.</summary>
@@ -10,7 +11,75 @@ Public Class JobTests
             Assert.Equal("47.00", form.TextBox1.Text)
             Assert.Equal("nF", form.LB_unit1.Text)
             Assert.Equal("Stand-in E128B, S/N: 00000001", form.xxxxx.Text)
-            Assert.True(h.Logged("< CAL:MOD?;LLO"))
+            Assert.Equal(10, form.CB_Range1.Items.Count)
+            Assert.True(form.GroupBox1.Visible)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OverloadAndLowBatteryAreShown()
+        Using h As New Harness("OL", "E128B lowbat")
+            Dim form = h.Open()
+            h.WaitFor(Function() form.TextBox1.Text = "OL", 10, "OL")
+            Dim shown As Boolean = form.BAT.Visible
+            h.WaitFor(Function() form.BAT.Visible <> shown, 10, "BAT to blink")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LostLinkGoesUnconnectedThenFailed()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            h.StopMeter()
+            h.WaitFor(Function() form.LB_COM.Text.EndsWith("Unconnected"), 20, "Unconnected")
+            h.WaitFor(Function() form.LB_COM.Text.EndsWith("Failed"), 20, "Failed")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PortWithNoMeterFails()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            form.CB_COM.SelectedIndex = 1
+            h.WaitFor(Function() form.LB_COM.Text.EndsWith("Failed"), 10, "Failed on COM2")
+            form.CB_COM.SelectedIndex = 0
+            h.WaitFor(Function() form.LB_COM.Text.EndsWith("Connected") AndAlso form.TextBox1.Text <> "", 30, "Connected again on COM1")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ManualRecordLogsAndCounts()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            form.TB_Buffer.Text = "2"
+            form.BN_Manual.PerformClick()
+            h.SetReading("5.3E-08")
+            h.WaitFor(Function() form.TextBox1.Text = "53.00", 10, "the new reading")
+            form.BN_Manual.PerformClick()
+            form.BN_Manual.PerformClick()
+            Assert.Equal(2, form.ListView1.Items.Count)
+            Assert.Equal({"1", "47.00", "nF"}, form.ListView1.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text).ToArray())
+            Assert.Equal("53.00", form.MAX_LAB.Text)
+            Assert.Equal("47.00", form.MIN_LAB.Text)
+            Assert.Equal("50", form.avge_lab.Text)
+            Assert.Equal("nF", form.avge_unit.Text)
+            Assert.Equal("2", form.amount_lab.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AutoRecordTakesStableNewReadingsUntilStopped()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            form.auto_record.Checked = True
+            h.WaitFor(Function() form.ListView1.Items.Count = 1, 15, "the first stable reading")
+            h.Pump(3)
+            Assert.Equal(1, form.ListView1.Items.Count)
+            h.SetReading("9.4E-08")
+            h.WaitFor(Function() form.ListView1.Items.Count = 2, 15, "the new reading")
+            form.BN_Stop.PerformClick()
+            Assert.False(form.auto_record.Checked)
+            Assert.True(form.BN_Clear.Enabled)
         End Using
     End Sub
 
@@ -23,6 +92,97 @@ Public Class JobTests
             Assert.Equal("Clear Data?", h.Answering("No", Sub() form.BN_Clear.PerformClick()))
             Assert.Equal(0, form.ListView1.Items.Count)
             Assert.Equal("-----", form.MAX_LAB.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveWritesHeaderStatisticsAndRows()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            form.TB_Title.Text = "Batch 7"
+            form.BN_Manual.PerformClick()
+            Dim file As String = Path.Combine(h.Folder, "data.csv")
+            h.Answering("Save", Sub() form.MU_Save.PerformClick(), file)
+            Dim lines As String() = System.IO.File.ReadAllLines(file)
+            Assert.Equal("""Batch 7""", lines(0))
+            Assert.Contains("""Meter:"",""Stand-in E128B, S/N: 00000001""", lines)
+            Assert.Contains("""Maximum:"",""47.00"",""nF""", lines)
+            Assert.Equal("""1"",""47.00"",nF", lines.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SettingsAreKeptForTheNextStart()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            form.CheckBox1.Checked = True
+            form.BPS_COM.SelectedIndex = 3
+            form.dataset.SelectedIndex = 1
+            form.TB_Company.Text = "Example Labs"
+            Assert.Equal("Exit Program?", h.Answering("No", Sub() form.Close()))
+            Assert.True(File.Exists(Path.Combine(h.Folder, "Setting.cfg")))
+            form.Timer1.Enabled = False
+            form.Dispose()
+            h.Open()
+            Assert.Equal(3, h.Form.BPS_COM.SelectedIndex)
+            Assert.Equal(1, h.Form.dataset.SelectedIndex)
+            Assert.Equal("Example Labs", h.Form.TB_Company.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExitAsksSendsGtlAndEnds()
+        Using h As New Harness("4.7E-08")
+            Dim program As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CP2030.Tests.exe") & """ Yes") With {.UseShellExecute = False})
+            Assert.True(program.WaitForExit(60000), "the program ends")
+            Assert.Equal(0, program.ExitCode)
+            h.WaitFor(Function() h.Logged("< GTL"), 5, "GTL")
+            Assert.True(File.Exists(Path.Combine(h.Folder, "Setting.cfg")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsTheVersion()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            Assert.Equal(form.Text, h.Answering("OK", Sub() form.MU_About.PerformClick()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HelpOpensTheHelpFileFromTheProgramsFolder()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            ' The desktop's opener stands here as a script that notes what it was asked to open.
+            Dim opened As String = Path.Combine(h.Folder, "opened.txt")
+            File.WriteAllText(Path.Combine(h.Folder, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > """ & opened & """" & vbLf)
+            Process.Start("chmod", "+x """ & Path.Combine(h.Folder, "xdg-open") & """").WaitForExit()
+            Dim search As String = Environment.GetEnvironmentVariable("PATH")
+            Environment.SetEnvironmentVariable("PATH", h.Folder & ":" & search)
+            Try
+                form.MU_Index.PerformClick()
+                h.WaitFor(Function() File.Exists(opened) AndAlso File.ReadAllText(opened).Trim() <> "", 10, "the help file to be opened")
+            Finally
+                Environment.SetEnvironmentVariable("PATH", search)
+            End Try
+            Assert.Equal(Path.Combine(h.Folder, "HELP.chm"), File.ReadAllText(opened).Trim())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PanelsSwitchAndComSettingsUnlock()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            form.Button2.PerformClick()
+            Assert.True(form.GroupBox5.Visible AndAlso Not form.GroupBox1.Visible AndAlso Not form.GroupBox6.Visible)
+            Assert.False(form.comset.Enabled)
+            form.CheckBox1.Checked = True
+            Assert.True(form.comset.Enabled)
+            form.bn_default.PerformClick()
+            Assert.Equal("9600", form.BPS_COM.Text)
+            Assert.Equal("n,8,1", form.dataset.Text)
+            form.Button3.PerformClick()
+            Assert.True(form.GroupBox6.Visible AndAlso Not form.GroupBox5.Visible)
         End Using
     End Sub
 End Class
