@@ -130,13 +130,17 @@ Friend NotInheritable Class Harness
         Return found
     End Function
 
-    ''' <summary>Reads a private field of the form.</summary>
-    Public Function Field(ByVal name As String) As Object
-        Return GetType(CP_2030.Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form)
+    ''' <summary>Reads, sets and calls private members of the form, for the rules behind the jobs.</summary>
+    Public Shared Function Field(ByVal form As CP_2030.Form1, ByVal name As String) As Object
+        Return GetType(CP_2030.Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)
     End Function
 
-    Public Sub SetField(ByVal name As String, ByVal value As Object)
-        GetType(CP_2030.Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Form, value)
+    Public Shared Sub SetField(ByVal form As CP_2030.Form1, ByVal name As String, ByVal value As Object)
+        GetType(CP_2030.Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, value)
+    End Sub
+
+    Public Shared Sub [Call](ByVal form As CP_2030.Form1, ByVal name As String, ParamArray args As Object())
+        GetType(CP_2030.Form1).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(form, args)
     End Sub
 
     Public Sub StopMeter()

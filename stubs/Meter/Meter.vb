@@ -11,7 +11,7 @@ Imports System.Text
 
 Public Class Program
     ' Full scale and resolution of the fixed ranges, in the order of CONF:CAP's arguments.
-    Private Shared ReadOnly Names As String() = {"1n", "10n", "100n", "1000n", "10u", "100u", "1000u", "10m", "200m"}
+    Private ReadOnly names As String() = {"1n", "10n", "100n", "1000n", "10u", "100u", "1000u", "10m", "200m"}
     Private Shared ReadOnly Resolutions As Double() = {0.0000000000001, 0.000000000001, 0.00000000001, 0.0000000001, 0.000000001, 0.00000001, 0.0000001, 0.000001, 0.00001}
     Private Shared ReadOnly Latin1 As Encoding = Encoding.GetEncoding(28591)
 
@@ -21,6 +21,7 @@ Public Class Program
     Private autoRange As Boolean = True
     Private range As Integer = 8
     Private func As String = ""
+    Private lastReading As String = ""
     Private offset, reference As Double
     Private tolerance As Integer = 5
     Private slot As Integer = 1
@@ -30,7 +31,7 @@ Public Class Program
         Me.readingFile = readingFile
         Me.model = model
         Me.lowBattery = lowBattery
-        If model = "E128A" Then Names(8) = "60m"
+        If model = "E128A" Then names(8) = "60m"
         For i As Integer = 0 To 25
             upper(i) = 99999
         Next
@@ -118,7 +119,7 @@ Public Class Program
                     autoRange = True
                     Return Nothing
                 End If
-                Dim index As Integer = Array.IndexOf(Names, arg.ToLowerInvariant())
+                Dim index As Integer = Array.IndexOf(names, arg.ToLowerInvariant())
                 If index < 0 Then Return "*E01"
                 autoRange = False
                 range = index
@@ -129,6 +130,8 @@ Public Class Program
                 Dim value As Double = Measure()
                 If name = "NULL" Then offset = value
                 If name = "TOL" Then reference = value
+                ' Tolerance and limit hold the range the reading is in, as the program's LOCKRANGE expects.
+                If name <> "NULL" Then autoRange = False
                 func = name
                 Return Nothing
             Case "CALC:NULL:STAT", "CALC:TOL:STAT", "CALC:LIM:STAT"
@@ -167,11 +170,14 @@ Public Class Program
     ''' range, or "OL", is overload (+/-9.9E+37).
     ''' </summary>
     Private Function Measure() As Double
-        Dim text As String = ""
+        ' A file caught empty while it is being rewritten keeps the last reading.
+        Dim text As String = lastReading
         Try
             text = File.ReadAllText(readingFile).Trim()
         Catch ex As IOException
         End Try
+        If text = "" Then text = lastReading
+        lastReading = text
         Dim value As Double
         If Not Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, value) Then
             Return If(text.StartsWith("-"), -9.9E+37, 9.9E+37)
@@ -199,7 +205,7 @@ Public Class Program
         If func = "NULL" Then s(2) = "1"c
         If func = "LIM" Then
             s(3) = "1"c
-            Dim counts As Double = value / Resolutions(range)
+            Dim counts As Double = System.Math.Round(value / Resolutions(range))
             s(4) = If(overload AndAlso value < 0 OrElse counts < lower(slot), "2"c, If(overload OrElse counts > upper(slot), "3"c, "1"c))
         End If
         If func = "TOL" Then
