@@ -10,12 +10,8 @@ static class Program {
     static void Main() {
         using (var form = new Form()) {
             var wizard = new AxSubWizard();
-            try {
-                form.Controls.Add(wizard);
-                form.CreateControl();
-            } catch (Exception ex) {
-                Console.WriteLine("hosting the control: " + ex.GetType().Name + ": " + ex.Message);
-            }
+            form.Controls.Add(wizard);
+            form.CreateControl();
             Call("DoSort", () => wizard.DoSort());
             Call("DisplayError", () => { VBA.ErrObject error = null; wizard.DisplayError(ref error); });
             Call("IncompleteData", () => { short index = 1; wizard.IncompleteData(ref index); });
