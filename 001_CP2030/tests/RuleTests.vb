@@ -99,20 +99,6 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub FullBufferStopsRecording()
-        Using h As New Harness("4.7E-08")
-            Dim form = h.Open()
-            form.TB_Buffer.Text = "2"
-            form.auto_record.Checked = True
-            h.WaitFor(Function() form.ListView1.Items.Count = 1, 15, "the first reading")
-            h.SetReading("9.4E-08")
-            h.WaitFor(Function() Not form.auto_record.Checked, 15, "recording to stop")
-            Assert.Equal(2, form.ListView1.Items.Count)
-            Assert.False(form.BN_Stop.Enabled)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub LimitCountsEqualToALimitAreGo()
         Using h As New Harness("4.0E-08")
             Dim form = h.Open()

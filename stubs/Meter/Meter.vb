@@ -112,7 +112,7 @@ Public Class Program
                 Dim value As Double = Measure()
                 Return Number(If(func = "NULL" AndAlso System.Math.Abs(value) < 1.0E+37, value - offset, value))
             Case "CONF?"
-                Return """CAP " & (Resolutions(range) * 10000.0 * If(range = 8, If(model = "E128A", 6, 2), 1)).ToString("+0.000000E+00", CultureInfo.InvariantCulture) & "," &
+                Return """CAP " & FullScale(range).ToString("+0.000000E+00", CultureInfo.InvariantCulture) & "," &
                     Resolutions(range).ToString("+0.000000E+00", CultureInfo.InvariantCulture) & """"
             Case "CONF:CAP"
                 If arg = "" Then
@@ -171,7 +171,7 @@ Public Class Program
     ''' </summary>
     Private Function Measure() As Double
         ' A file caught empty while it is being rewritten keeps the last reading.
-        Dim text As String = lastReading
+        Dim text As String = ""
         Try
             text = File.ReadAllText(readingFile).Trim()
         Catch ex As IOException
