@@ -1,5 +1,5 @@
 ' Stand-in for the capacitance meter on the far end of the serial line (a device, not rebuilt).
-' It answers the commands of ../../../shared/meter-protocol.md over TCP on 127.0.0.1, one
+' It answers the program's commands, as Serve and Answer below read them, over TCP on 127.0.0.1, one
 ' connection after another, keeping its state across connections. Its reading, in farads or
 ' "OL", is read again from a text file at every FETC?, so a run can change it.
 ' Usage: mono Meter.exe PORT READING-FILE [E128B|E128A] [lowbat]
