@@ -41,6 +41,9 @@ Friend NotInheritable Class Harness
         meter.BeginOutputReadLine()
         WaitFor(Function() Logged("listening"), 20, "the meter stand-in to start")
         Environment.SetEnvironmentVariable("COM1", "127.0.0.1:" & port)
+        ' Mono's file dialog opens in its last folder, an earlier test's that is gone by now, else
+        ' on the desktop, and stops at an error box where that folder is missing too.
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Folder)
         Directory.SetCurrentDirectory(Folder)
     End Sub
 
