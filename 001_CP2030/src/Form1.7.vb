@@ -49,7 +49,6 @@ Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventAr
         ' offlink counts down by one per second while nodata is set, and stops at 0.
         If nodata Then offlink = IIf(offlink > 0, offlink - 1, 0)
         End If
-    Application.DoEvents()
 End Sub
 
 ''' <summary>

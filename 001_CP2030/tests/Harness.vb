@@ -88,14 +88,16 @@ Friend NotInheritable Class Harness
 
     ''' <summary>
     ''' Runs an action that opens a modal box, and answers that box by pressing the button whose
-    ''' text is given; for a file dialog, fileName is typed first. Returns the box's title.
+    ''' text is given, holdSeconds after it was first seen; for a file dialog, fileName is typed
+    ''' first. Returns the box's title.
     ''' </summary>
-    Public Function Answering(ByVal button As String, ByVal action As Action, Optional ByVal fileName As String = Nothing) As String
-        Return Answering(Form, button, action, fileName)
+    Public Function Answering(ByVal button As String, ByVal action As Action, Optional ByVal fileName As String = Nothing, Optional ByVal holdSeconds As Double = 0) As String
+        Return Answering(Form, button, action, fileName, holdSeconds)
     End Function
 
-    Public Shared Function Answering(ByVal owner As System.Windows.Forms.Form, ByVal button As String, ByVal action As Action, Optional ByVal fileName As String = Nothing) As String
+    Public Shared Function Answering(ByVal owner As System.Windows.Forms.Form, ByVal button As String, ByVal action As Action, Optional ByVal fileName As String = Nothing, Optional ByVal holdSeconds As Double = 0) As String
         Dim seen As String = Nothing
+        Dim firstSeen As DateTime = DateTime.MaxValue
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
                                    For Each box As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToArray()
@@ -108,6 +110,8 @@ Friend NotInheritable Class Harness
                                        End If
                                        Dim target As Control = controls.FirstOrDefault(Function(x) TypeOf x Is Button AndAlso x.Text.Replace("&", "") = button)
                                        If target Is Nothing Then Continue For
+                                       If firstSeen = DateTime.MaxValue Then firstSeen = DateTime.Now
+                                       If DateTime.Now < firstSeen.AddSeconds(holdSeconds) Then Return
                                        seen = box.Text
                                        timer.Stop()
                                        CType(target, Button).PerformClick()
@@ -145,6 +149,13 @@ Friend NotInheritable Class Harness
     Public Shared Sub [Call](ByVal form As CP_2030.Form1, ByVal name As String, ParamArray args As Object())
         GetType(CP_2030.Form1).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(form, args)
     End Sub
+
+    ''' <summary>How many command lines starting with the given text the meter has received.</summary>
+    Public Function Received(Optional ByVal command As String = "") As Integer
+        SyncLock MeterLog
+            Return MeterLog.Where(Function(l) l.StartsWith("< " & command)).Count()
+        End SyncLock
+    End Function
 
     Public Sub StopMeter()
         meter.Kill()

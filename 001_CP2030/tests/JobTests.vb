@@ -112,6 +112,35 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub SaveDialogHeldOpenKeepsPollingAndTheRows()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            form.LIM_Rad.Checked = True
+            h.WaitFor(Function() form.LIMUP_LAB.Text = "99999" AndAlso form.LIMLO_LAB.Text = "00000" AndAlso form.TextBox1.Text <> "", 10, "the limits and a reading")
+            form.BN_Manual.PerformClick()
+            form.BN_Manual.PerformClick()
+            Assert.Equal(2, form.ListView1.Items.Count)
+            Dim file As String = Path.Combine(h.Folder, "held.csv")
+            Dim polls As Integer = h.Received("STAT?")
+            Dim rangesSent As Integer = h.Received("CONF:CAP")
+            ' The click is queued as a user's click is, and Timer1 falls due before it is handled.
+            ' The save box is held open over two WDtime intervals; a "Clear Data?" prompt on top
+            ' of it is answered No and its title returned.
+            Dim prompt As String = h.Answering("No", Sub() h.Answering("Save", Sub()
+                                                                               form.BeginInvoke(New MethodInvoker(AddressOf form.MU_Save.PerformClick))
+                                                                               Threading.Thread.Sleep(20)
+                                                                               h.WaitFor(Function() System.IO.File.Exists(file), 30, "the save")
+                                                                           End Sub, file, 7))
+            Assert.Null(prompt)
+            Assert.True(h.Received("STAT?") - polls > 7, "polls while the box was open 7 s: " & (h.Received("STAT?") - polls))
+            Assert.Equal(rangesSent, h.Received("CONF:CAP"))
+            Assert.Equal(2, form.ListView1.Items.Count)
+            Dim lines As String() = System.IO.File.ReadAllLines(file)
+            Assert.Equal({"""1""", """2"""}, lines.Skip(lines.Length - 2).Select(Function(l) l.Split(","c)(0)).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SettingsAreKeptForTheNextStart()
         Using h As New Harness("4.7E-08")
             Dim form = h.Open()
