@@ -154,6 +154,9 @@ Partial Public Class Form1
                 ' unchecked path.
                 tol_str = "" : rel_str = ""
                 TOL_Rad.Checked = False
+                ' While Xon_Xoff is nonzero that pass re-checks the box, so it is unchecked again
+                ' with ONCLS set.
+                If TOL_Rad.Checked Then ONCLS = True : TOL_Rad.Checked = False
                 limlo.Visible = False
                 limhi.Visible = False
 
@@ -162,7 +165,7 @@ Partial Public Class Form1
             End If
         Else
             ' While Xon_Xoff is nonzero, turning tolerance off is refused and the box is
-            ' re-checked with its indicators.
+            ' re-checked with its indicators; ONCLS keeps the re-check from running this handler.
             If Xon_Xoff = 0 Then
                 TOL_Rad.Checked = False
                 TOL_LAB.Visible = False
@@ -171,6 +174,7 @@ Partial Public Class Form1
                 limhi.Image = System.Drawing.Image.FromFile(AppPath + "BASE.BMP")
                 limlo.Visible = True
                 limlo.Image = System.Drawing.Image.FromFile(AppPath + "TOL.BMP")
+                ONCLS = True
                 TOL_Rad.Checked = True
                 REL_LAB.Visible = True
                 TOL_LAB.Visible = True
@@ -477,14 +481,18 @@ Partial Public Class Form1
             Else
                 rel_str = ""
                 REL_Rad.Checked = False
+                ' That pass re-checks the box while Xon_Xoff is nonzero, so it is unchecked again
+                ' with ONCLS set.
+                If REL_Rad.Checked Then ONCLS = True : REL_Rad.Checked = False
                 REL_LAB.Visible = False
             End If
         Else
             ' With Xon_Xoff 0 nothing more happens. Otherwise relative is forced back on with the
-            ' base bitmap.
+            ' base bitmap, ONCLS keeping the re-check from running this handler.
             If Xon_Xoff = 0 Then
 
             Else
+                ONCLS = True
                 REL_Rad.Checked = True
                 limhi.Visible = True
                 limhi.Image = System.Drawing.Image.FromFile(AppPath + "BASE.BMP")

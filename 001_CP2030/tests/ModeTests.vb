@@ -43,6 +43,29 @@ Public Class ModeTests
     End Sub
 
     <Fact>
+    Public Sub ModeBoxesStayAsTheyWereWhileTheMeterPauses()
+        Using form As New CP_2030.Form1()
+            Harness.SetField(form, "datacls", True)
+            Harness.SetField(form, "Connected", 1)
+            Harness.SetField(form, "Xon_Xoff", 1L)
+            form.TOL_Rad.Checked = True
+            form.REL_Rad.Checked = True
+            Assert.False(form.TOL_Rad.Checked Or form.REL_Rad.Checked)
+            Harness.SetField(form, "Xon_Xoff", 0L)
+            form.TOL_Rad.Checked = True
+            form.REL_Rad.Checked = True
+            Harness.SetField(form, "Xon_Xoff", 1L)
+            form.TOL_Rad.Checked = False
+            form.REL_Rad.Checked = False
+            Assert.True(form.TOL_Rad.Checked And form.REL_Rad.Checked)
+            Harness.SetField(form, "Xon_Xoff", 0L)
+            form.TOL_Rad.Checked = False
+            form.REL_Rad.Checked = False
+            Assert.False(form.TOL_Rad.Checked Or form.REL_Rad.Checked)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LimitReadsSetsAndGrades()
         Using h As New Harness("4.7E-08")
             Dim form = h.Open()
