@@ -70,8 +70,8 @@ Partial Public Class Form1
                                         ' the relative offset is added to the reading first. For
                                         ' example, reference 100 and reading 104 give 0.04, which
                                         ' passes at 5% and fails at 1%.
-                                        If (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str_base)) / (Val(tol_str_base)) > 0.01 Or _
-                                           (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str_base)) / (Val(tol_str_base)) < -0.01 Then
+                                        If (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) > 0.01 Or _
+                                           (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) < -0.01 Then
                                             xx.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else

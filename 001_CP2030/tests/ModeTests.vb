@@ -43,6 +43,24 @@ Public Class ModeTests
     End Sub
 
     <Fact>
+    Public Sub RelativeBesideToleranceGradesTheWholeReadingAtOnePercent()
+        Using h As New Harness("5.0E-08")
+            Dim form = h.Open()
+            form.TOL_Rad.Checked = True
+            h.WaitFor(Function() form.REL_LAB.Text = "50.00 nF", 10, "the reference: " & form.REL_LAB.Text)
+            form.TOL_RANGE.SelectedIndex = 0
+            h.WaitFor(Function() h.Logged("< CALC:TOL:RANG 1"), 10, "the 1 % range")
+            form.REL_Rad.Checked = True
+            h.WaitFor(Function() h.Logged("< CALC:NULL:OFFS?") AndAlso form.TextBox1.Text = "00.00", 10, "the relative reading: " & form.TextBox1.Text)
+            h.SetReading("5.02E-08")
+            h.WaitFor(Function() form.TOL_LAB.Text = "0.40 %", 10, "0.40 %: " & form.TOL_LAB.Text)
+            form.BN_Manual.PerformClick()
+            Assert.True(form.TOL_Rad.Checked AndAlso form.REL_Rad.Checked)
+            Assert.Equal("Pass", form.ListView1.Items(0).SubItems(3).Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ModeBoxesStayAsTheyWereWhileTheMeterPauses()
         Using form As New CP_2030.Form1()
             Harness.SetField(form, "datacls", True)

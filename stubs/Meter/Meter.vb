@@ -21,6 +21,7 @@ Public Class Program
     Private autoRange As Boolean = True
     Private range As Integer = 8
     Private func As String = ""
+    Private nullOn As Boolean
     Private lastReading As String = ""
     Private offset, reference As Double
     Private tolerance As Integer = 5
@@ -110,7 +111,7 @@ Public Class Program
             Case "STAT?" : Return Status()
             Case "FETC?"
                 Dim value As Double = Measure()
-                Return Number(If(func = "NULL" AndAlso System.Math.Abs(value) < 1.0E+37, value - offset, value))
+                Return Number(If(nullOn AndAlso System.Math.Abs(value) < 1.0E+37, value - offset, value))
             Case "CONF?"
                 Return """CAP " & FullScale(range).ToString("+0.000000E+00", CultureInfo.InvariantCulture) & "," &
                     Resolutions(range).ToString("+0.000000E+00", CultureInfo.InvariantCulture) & """"
@@ -132,10 +133,12 @@ Public Class Program
                 If name = "TOL" Then reference = value
                 ' Tolerance and limit hold the range the reading is in, as the program's LOCKRANGE expects.
                 If name <> "NULL" Then autoRange = False
-                func = name
+                ' Relative (NULL) stays on beside tolerance or limit, as the program's grading expects.
+                If name = "NULL" Then nullOn = True Else func = name
                 Return Nothing
             Case "CALC:NULL:STAT", "CALC:TOL:STAT", "CALC:LIM:STAT"
                 If arg.ToUpperInvariant() = "OFF" AndAlso head.Contains(":" & func & ":") Then func = ""
+                If arg.ToUpperInvariant() = "OFF" AndAlso head = "CALC:NULL:STAT" Then nullOn = False
                 Return Nothing
             Case "CALC:NULL:OFFS?" : Return Number(offset)
             Case "CALC:TOL:BASE?" : Return Number(reference)
@@ -202,7 +205,7 @@ Public Class Program
         Dim s As Char() = New String("0"c, 23).ToCharArray()
         Dim value As Double = Measure()
         Dim overload As Boolean = System.Math.Abs(value) >= 1.0E+37
-        If func = "NULL" Then s(2) = "1"c
+        If nullOn Then s(2) = "1"c
         If func = "LIM" Then
             s(3) = "1"c
             Dim counts As Double = System.Math.Round(value / Resolutions(range))
