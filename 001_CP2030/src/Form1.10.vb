@@ -384,6 +384,8 @@ Partial Public Class Form1
             Exit Sub
         ElseIf clc = 6 Then ''Yes='6
             Call MU_Save_Click(sender, e)
+            ' A save that is cancelled or fails acts as Cancel.
+            If Not datasaved Then Exit Sub
         End If
         Call DEL_DATA()
     End Sub

@@ -36,8 +36,13 @@ Partial Public Class Form1
                 If AUTORUN_B = True Then
                     Call BN_Stop_Click(sender, e)
                 End If
+                ' bo_tol stays set while the file dialog is open, so the status polls it lets run
+                ' do not uncheck the box. A save that is cancelled or fails acts as Cancel.
                 If answer = 6 Then
+                    bo_tol = True
                     Call MU_Save_Click(sender, e)
+                    bo_tol = False
+                    If Not datasaved Then ONCLS = True : TOL_Rad.Checked = Not TOL_Rad.Checked : Exit Sub
                 End If
                 Call DEL_DATA()
             Else
@@ -205,7 +210,10 @@ Partial Public Class Form1
                     Call BN_Stop_Click(sender, e)
                 End If
                 If answer2 = 6 Then
+                    bo_lim = True
                     Call MU_Save_Click(sender, e)
+                    bo_lim = False
+                    If Not datasaved Then ONCLS = True : LIM_Rad.Checked = Not LIM_Rad.Checked : Exit Sub
                 End If
                 Call DEL_DATA()
             Else
@@ -384,7 +392,10 @@ Partial Public Class Form1
                     Call BN_Stop_Click(sender, e)
                 End If
                 If answer3 = 6 Then
+                    bo_rel = True
                     Call MU_Save_Click(sender, e)
+                    bo_rel = False
+                    If Not datasaved Then ONCLS = True : REL_Rad.Checked = Not REL_Rad.Checked : Exit Sub
                 End If
                 Call DEL_DATA()
             Else

@@ -23,12 +23,13 @@ Partial Public Class Form1
 			If REL_Rad.Checked = False And TOL_Rad.Checked = False And LIM_Rad.Checked = False Then
 			Else
 				RANGE1_FOCUS = True
-				' Style 4 gives only Yes and No, so on this path the data is always cleared.
+				' Style 4 gives only Yes and No, so on this path the data is cleared unless a save asked
+				' for did not happen.
 				ret = MsgBox("Do you want to save data before clearing data?", 4, "Clear Data?")
 				RANGE1_FOCUS = True
 				If ret = MsgBoxResult.Yes Then MU_Save_Click(sender, e)
 				LINKOK = False
-				DEL_DATA()
+				If ret <> MsgBoxResult.Yes Or datasaved Then DEL_DATA()
 				GoTo LoopCtr
 			End If
 		End If
@@ -45,7 +46,7 @@ Partial Public Class Form1
 				If AUTORUN_B Then BN_Stop_Click(sender, e)
 				
 				If ret = MsgBoxResult.Yes Then MU_Save_Click(sender, e)
-				DEL_DATA()
+				If ret <> MsgBoxResult.Yes Or datasaved Then DEL_DATA()
 			Else
 				RANGE1_FOCUS = False
 				ONCLS = True
@@ -290,6 +291,7 @@ UpDateAveTime:
 		Dim j As Integer
 		Dim maxj As Integer
 		Dim Tmp As String
+		datasaved = False
 		SaveFileDialog1.FileName = "Default"
 		If SaveFileDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
 			ans_file = SaveFileDialog1.FileName
@@ -298,6 +300,11 @@ UpDateAveTime:
 		End If
 		
 		obj = New StreamWriter(ans_file, False, System.Text.Encoding.Default)
+		' A file that cannot be opened is reported, and datasaved stays False.
+		If obj Is Nothing Then
+			MsgBox(Information.Err.Description, MsgBoxStyle.Exclamation)
+			Exit Sub
+		End If
 		
 		' With the European setting the separator is ";" because numbers use "," as decimal mark.
 		comma = IIf(Europe, ";", ",")
@@ -384,6 +391,7 @@ UpDateAveTime:
         Next j
         obj.Close()
         obj = Nothing
+        datasaved = True
     End Sub
 	
 	Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
@@ -422,9 +430,14 @@ UpDateAveTime:
 				If sender Is Me Then e.Cancel = True
 			Case MsgBoxResult.Yes
 				Call MU_Save_Click(sender, e)
-				' "GTL" is sent before End because End ends the process at once.
-				If AxMSComm1.PortOpen = True Then AxMSComm1.Output = "GTL" & Chr(13) & Chr(10)
-				End
+				' A cancelled or failed save keeps the program open, as Cancel does.
+				If Not datasaved Then
+					If sender Is Me Then e.Cancel = True
+				Else
+					' "GTL" is sent before End because End ends the process at once.
+					If AxMSComm1.PortOpen = True Then AxMSComm1.Output = "GTL" & Chr(13) & Chr(10)
+					End
+				End If
 			Case MsgBoxResult.No
 				If AxMSComm1.PortOpen = True Then AxMSComm1.Output = "GTL" & Chr(13) & Chr(10)
 				End

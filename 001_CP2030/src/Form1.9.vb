@@ -257,6 +257,8 @@ Partial Public Class Form1
             End If
             If msg1 = MsgBoxResult.Yes Then
                 Call MU_Save_Click(sender, e)
+                ' A save that is cancelled or fails acts as Cancel.
+                If Not datasaved Then Exit Sub
             End If
             Call DEL_DATA()
         End If
@@ -315,6 +317,8 @@ Partial Public Class Form1
             End If
             If msg1 = MsgBoxResult.Yes Then
                 Call MU_Save_Click(sender, e)
+                ' A save that is cancelled or fails acts as Cancel.
+                If Not datasaved Then Exit Sub
             End If
             Call DEL_DATA()
         End If
@@ -369,6 +373,8 @@ Partial Public Class Form1
 
             If msg1 = MsgBoxResult.Yes Then
                 Call MU_Save_Click(sender, e)
+                ' A save that is cancelled or fails acts as Cancel.
+                If Not datasaved Then Exit Sub
             End If
 
             Call DEL_DATA()
@@ -421,6 +427,8 @@ Partial Public Class Form1
 
             If msg1 = MsgBoxResult.Yes Then
                 Call MU_Save_Click(sender, e)
+                ' A save that is cancelled or fails acts as Cancel.
+                If Not datasaved Then Exit Sub
             End If
             Call DEL_DATA()
         End If

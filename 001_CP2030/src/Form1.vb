@@ -205,6 +205,8 @@ Partial Public Class Form1
     Dim wdtime_on As Boolean
     Dim DISP_FETC1_STR As String
     Dim comfailed, nodata, onesqu As Boolean
+    ' Set by MU_Save_Click once the file is written; False after a cancelled or failed save.
+    Dim datasaved As Boolean
     Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
     Friend WithEvents GroupBox11 As System.Windows.Forms.GroupBox
     Friend WithEvents LONG_LAB As System.Windows.Forms.Label

@@ -112,6 +112,25 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub DataIsKeptWhenTheSaveAskedForDoesNotHappen()
+        Using h As New Harness("4.7E-08")
+            Dim form = h.Open()
+            form.BN_Manual.PerformClick()
+            ' Yes to saving before the switch to tolerance clears the list, to a file that cannot be
+            ' made: the failure is shown and the switch is undone as by Cancel.
+            Dim [error] As String = Nothing
+            Assert.Equal("Clear Data?", h.Answering("Yes", Sub() [error] = h.Answering("OK", Sub() h.Answering("Save", Sub() form.TOL_Rad.Checked = True, "/proc/cp2030.csv"))))
+            Assert.NotNull([error])
+            Assert.False(form.TOL_Rad.Checked)
+            Assert.Equal(1, form.ListView1.Items.Count)
+            ' Yes to saving before exit, then Cancel in the file dialog, keeps the program open.
+            Assert.Equal("Exit Program?", h.Answering("Yes", Sub() h.Answering("Cancel", Sub() form.Close(), Nothing, 1)))
+            Assert.True(form.Visible)
+            Assert.Equal(1, form.ListView1.Items.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SaveDialogHeldOpenKeepsPollingAndTheRows()
         Using h As New Harness("4.7E-08")
             Dim form = h.Open()
