@@ -23,6 +23,9 @@ Partial Public Class Form1
             'Setup local oper to allow multiple access.
         End If
         comfailed = False
+        ' A change made by the user starts the handshake again, so CheckMeter does not take the
+        ' replies of the port or settings left for those of the new one.
+        If sender IsNot Nothing Then chief_Boolean = 0
 
         ' The port is closed first because MSComm refuses a new CommPort while the port is open.
         AxMSComm1.PortOpen = False

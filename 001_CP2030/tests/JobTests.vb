@@ -1,5 +1,7 @@
 Imports System.Diagnostics
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 
 ''' <summary>One test a job of the program, each through the real window against the meter stand-in.</summary>
 Public Class JobTests
@@ -44,6 +46,18 @@ Public Class JobTests
             h.WaitFor(Function() form.LB_COM.Text.EndsWith("Failed"), 10, "Failed on COM2")
             form.CB_COM.SelectedIndex = 0
             h.WaitFor(Function() form.LB_COM.Text.EndsWith("Connected") AndAlso form.TextBox1.Text <> "", 30, "Connected again on COM1")
+            ' A port that opens but has no meter behind it is not taken for the meter just left.
+            Dim silent As New TcpListener(IPAddress.Loopback, 0)
+            silent.Start()
+            Environment.SetEnvironmentVariable("COM3", "127.0.0.1:" & CType(silent.LocalEndpoint, IPEndPoint).Port)
+            Try
+                form.CB_COM.SelectedIndex = 2
+                Assert.Equal(2, Harness.Field(form, "Connected"))
+                h.WaitFor(Function() form.LB_COM.Text.EndsWith("Unconnected"), 10, "Unconnected on COM3")
+            Finally
+                Environment.SetEnvironmentVariable("COM3", Nothing)
+                silent.Stop()
+            End Try
         End Using
     End Sub
 
