@@ -235,7 +235,7 @@ Partial Public Class Form1
                 MAX_LAB.Text = TextBox1.Text
                 max_unit1_LAB.Text = LB_unit1.Text
             End If
-            If Val(fetc1_str) < Val(inputmin) Then
+            If Val(DISP_FETC1_STR) < Val(inputmin) Then
                 inputmin = DISP_FETC1_STR
                 MIN_LAB.Text = TextBox1.Text
                 mIN_unit1_LAB.Text = LB_unit1.Text

@@ -262,7 +262,7 @@ Err_OpenPort:
 				GoTo UpDateAveTime
 			Case 46
 			Case 8
-			Case 96 To 105, 48 To 57, e.KeyValue > 36 And e.KeyValue < 41
+			Case 96 To 105, 48 To 57, 37 To 40
 				' Values above 65515 typed by digit keys, and any value of 0, go to Input_Clear.
 				If cc > 65515 Then GoTo Input_Clear
             Case Else

@@ -78,7 +78,7 @@ Module Math
                         CheckFormat = "#000.0"
 
                         Exit Function
-                    Case -11, -8, -5, -3, 0, 3, 14
+                    Case -14, -11, -8, -5, -3, 0, 3
                         CheckFormat = "#00.00"
                         Exit Function
                     Case -15, -12, -9, -6, -2, 1, 4

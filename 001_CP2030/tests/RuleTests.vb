@@ -9,7 +9,7 @@ Public Class RuleTests
         Assert.Equal("#0.000", Math.CheckFormat(-12, "E128B"))
         Assert.Equal("#00.00", Math.CheckFormat(-11, "E128B"))
         Assert.Equal("#000.0", Math.CheckFormat(-10, "E128B"))
-        Assert.Equal("#000.0", Math.CheckFormat(-14, "E128B"))
+        Assert.Equal("#00.00", Math.CheckFormat(-14, "E128B"))
         Assert.Equal("p", Math.CheckMultiplier(-13, "E128B"))
         Assert.Equal("n", Math.CheckMultiplier(-12, "E128B"))
         Assert.Equal("m", Math.CheckMultiplier(-4, "E128B"))
