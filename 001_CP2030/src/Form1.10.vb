@@ -238,7 +238,7 @@ Partial Public Class Form1
             If Val(DISP_FETC1_STR) < Val(inputmin) Then
                 inputmin = DISP_FETC1_STR
                 MIN_LAB.Text = TextBox1.Text
-                mIN_unit1_LAB.Text = LB_unit1.Text
+                MIN_unit1_LAB.Text = LB_unit1.Text
             End If
         End If
         Dim xx As Integer
@@ -392,9 +392,9 @@ Partial Public Class Form1
 
     Public Sub DEL_DATA()
         On Error Resume Next
-        ' windos32 chooses a single Clear of the list over removing rows one at a time inside
+        ' windows32 chooses a single Clear of the list over removing rows one at a time inside
         ' BeginUpdate and EndUpdate.
-        If windos32 = True Then
+        If windows32 = True Then
             ListView1.Items.Clear()
             ''zero data
         Else
@@ -421,7 +421,7 @@ Partial Public Class Form1
         MAX_LAB.Text = "-----"
         max_unit1_LAB.Text = ""
         MIN_LAB.Text = "-----"
-        mIN_unit1_LAB.Text = ""
+        MIN_unit1_LAB.Text = ""
         avge_lab.Text = "-----"
         avge_unit.Text = ""
         amount_lab.Text = "-----"

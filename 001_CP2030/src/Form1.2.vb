@@ -55,7 +55,7 @@ Partial Public Class Form1
 
         ' Display: the reading, its unit, the port and battery icons and the mode flags.
         Me.GroupBox10 = New System.Windows.Forms.GroupBox()
-        Me.xxxxx = New System.Windows.Forms.Label()
+        Me.LB_Instrument = New System.Windows.Forms.Label()
         Me.TextBox1 = New System.Windows.Forms.Label()
         Me.LB_unit1 = New System.Windows.Forms.Label()
         Me.RS232 = New System.Windows.Forms.Label()
@@ -64,7 +64,7 @@ Partial Public Class Form1
         Me.TOL_S = New System.Windows.Forms.Label()
         Me.LIM_S = New System.Windows.Forms.Label()
         Put(Me, Me.GroupBox10, "Display", 8, 58, 380, 128)
-        Put(Me.GroupBox10, Me.xxxxx, "", 10, 18, 360, 16)
+        Put(Me.GroupBox10, Me.LB_Instrument, "", 10, 18, 360, 16)
         Put(Me.GroupBox10, Me.TextBox1, "", 10, 34, 260, 56)
         Put(Me.GroupBox10, Me.LB_unit1, "", 276, 46, 96, 36)
         Put(Me.GroupBox10, Me.RS232, "", 10, 96, 40, 24)
@@ -191,7 +191,7 @@ Partial Public Class Form1
         Me.ListView1 = New System.Windows.Forms.ListView()
         Me.LN_Index = New System.Windows.Forms.ColumnHeader()
         Me.Primary = New System.Windows.Forms.ColumnHeader()
-        Me.list_nuitl = New System.Windows.Forms.ColumnHeader()
+        Me.list_unit = New System.Windows.Forms.ColumnHeader()
         Me.result = New System.Windows.Forms.ColumnHeader()
         Me.BN_Manual = New System.Windows.Forms.Button()
         Me.BN_Stop = New System.Windows.Forms.Button()
@@ -204,9 +204,9 @@ Partial Public Class Form1
         Me.LN_Index.Text = "Index"
         Me.Primary.Text = "Value"
         Me.Primary.Width = 110
-        Me.list_nuitl.Text = "Unit"
+        Me.list_unit.Text = "Unit"
         Me.result.Text = "Result"
-        Me.ListView1.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.LN_Index, Me.Primary, Me.list_nuitl, Me.result})
+        Me.ListView1.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.LN_Index, Me.Primary, Me.list_unit, Me.result})
         Me.ListView1.View = System.Windows.Forms.View.Details
         Me.ListView1.FullRowSelect = True
         Me.ListView1.GridLines = True
@@ -226,7 +226,7 @@ Partial Public Class Form1
         Me.max_unit1_LAB = New System.Windows.Forms.Label()
         Me.Label2 = New System.Windows.Forms.Label()
         Me.MIN_LAB = New System.Windows.Forms.Label()
-        Me.mIN_unit1_LAB = New System.Windows.Forms.Label()
+        Me.MIN_unit1_LAB = New System.Windows.Forms.Label()
         Me.aver_lab = New System.Windows.Forms.Label()
         Me.avge_lab = New System.Windows.Forms.Label()
         Me.avge_unit = New System.Windows.Forms.Label()
@@ -242,7 +242,7 @@ Partial Public Class Form1
         Me.yield_lab = New System.Windows.Forms.Label()
         Dim rows As System.Windows.Forms.Label()() = {
             New System.Windows.Forms.Label() {Me.Label1, Me.MAX_LAB, Me.max_unit1_LAB},
-            New System.Windows.Forms.Label() {Me.Label2, Me.MIN_LAB, Me.mIN_unit1_LAB},
+            New System.Windows.Forms.Label() {Me.Label2, Me.MIN_LAB, Me.MIN_unit1_LAB},
             New System.Windows.Forms.Label() {Me.aver_lab, Me.avge_lab, Me.avge_unit},
             New System.Windows.Forms.Label() {Me.Label10, Me.amount_lab},
             New System.Windows.Forms.Label() {Me.Label12, Me.offset_lab},

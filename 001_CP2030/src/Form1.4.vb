@@ -87,7 +87,7 @@ Partial Public Class Form1
         TextBox1.Visible = True
         Label2.Visible = True
         max_unit1_LAB.Visible = True
-        mIN_unit1_LAB.Visible = True
+        MIN_unit1_LAB.Visible = True
         range1mouse = 20
         GP_Control.Visible = True
         Timer1.Enabled = True
@@ -108,7 +108,7 @@ Partial Public Class Form1
         On Error Resume Next
 
 
-        mgpnzj()
+        CheckBuffer()
 
         If Connected = 1 And auto_record.Enabled = False And BN_Stop.Enabled = False Then
             BN_Manual.Enabled = True
@@ -207,15 +207,15 @@ Partial Public Class Form1
         End If
 
         posi = False
-        ' A set box flag consumes exactly one tick without parsing. eorrdata1 restores the
+        ' A set box flag consumes exactly one tick without parsing. errordata1 restores the
         ' previous range and reruns the range handler instead.
         If box = True Then
             box = False
-        ElseIf eorrdata1 = True Then
+        ElseIf errordata1 = True Then
             PosiCode = PrePosi
             range1mouseb = False
             CB_Range1_SelectedIndexChanged(sender, e)
-            eorrdata1 = False
+            errordata1 = False
 
         ElseIf Len(stat_str) = 23 Then
             sysdb = Mid(stat_str, 4, 1)
@@ -224,7 +224,7 @@ Partial Public Class Form1
 
             LowBStr = Mid(stat_str, 20, 1)
 
-            If mado = "E12B" Then
+            If model = "E12B" Then
             Else
                 voltolstr = Mid(stat_str, 15, 1)
                 If LowBStr = "1" Or voltolstr = "1" Then
@@ -399,10 +399,10 @@ Partial Public Class Form1
                 Else
 
                     ' Outside auto-range relative mode, the format and prefix follow the
-                    ' configured exponent and mado.
-                    Format1 = Math.CheckFormat(exp, mado)
+                    ' configured exponent and model.
+                    Format1 = Math.CheckFormat(exp, model)
 
-                    Multiplier1 = Math.CheckMultiplier(exp, mado)
+                    Multiplier1 = Math.CheckMultiplier(exp, model)
 
                 End If
             Else

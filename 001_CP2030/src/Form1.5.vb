@@ -75,11 +75,11 @@ Partial Public Class Form1
         If AxMSComm1.PortOpen Then
             If chief_Boolean >= 2 Then
                 tmp1 = mod_str.Split(",")
-                mado = tmp1(0)
+                model = tmp1(0)
                 ' The 17th character of stat_str plus 1; a non-digit there gives PosiCode 1.
                 PosiCode = Val(Mid(stat_str, 17, 1)) + 1
                 'OK
-                If mado <> "E128B" And mado <> "E128A" Then
+                If model <> "E128B" And model <> "E128A" Then
                 Else
                     ' Jumps past the Return 2 below into the set-up for a recognized meter.
                     GoTo instrument_ok
@@ -95,10 +95,10 @@ instrument_ok:
             ' Needs three comma fields in idn_str. With fewer, the error is skipped and Instrument
             ' keeps its former value.
             Instrument = tmp(0) & " " & tmp(1) & ", S/N: " & tmp(2)
-            xxxxx.Text = Instrument
+            LB_Instrument.Text = Instrument
 
             'OK system99 set up
-            If mado = "E128B" Then
+            If model = "E128B" Then
                 'provvisorio
                 TOL_Rad.Visible = True
                 LIM_Rad.Visible = True
@@ -141,7 +141,7 @@ instrument_ok:
             Config1 = ""
             Range1 = ""
             rest = True
-            Select Case mado
+            Select Case model
 
                 Case "E128B"
 
@@ -166,7 +166,7 @@ instrument_ok:
         CB_Range1.Items.Clear()
         ' Index 0 is always Auto, so the nine ranges sit at indexes 1 to 9.
         CB_Range1.Items.Add("Auto")
-        Select Case mado
+        Select Case model
             Case "E128B"
 
                 ' Europe only switches the decimal mark. E128B tops out at 200 mF, other models at

@@ -103,10 +103,10 @@ LoopCtr:
 				Multiplier1 = "m"
 				Format1 = "#0.000"
 			Case 9
-				' The top range depends on mado: E128A gets " 60m", every other value " 200m".
-				If mado = "E128B" Then 'E128B
+				' The top range depends on model: E128A gets " 60m", every other value " 200m".
+				If model = "E128B" Then 'E128B
 					Range1 = " 200m"
-				ElseIf mado = "E128A" Then 'E128A
+				ElseIf model = "E128A" Then 'E128A
 					Range1 = " 60m"
 				Else
 					Range1 = " 200m"
@@ -275,7 +275,7 @@ Err_OpenPort:
 Input_Clear: 
 		TB = CType(sender, TextBox)
 UpDateAveTime: 
-		Call mgpnzj()
+		Call CheckBuffer()
 		
 	End Sub	
 	
@@ -316,7 +316,7 @@ UpDateAveTime:
 		obj.Write(Chr(13) & Chr(10))
 		
 		obj.Write(("""Maximum:""" & comma & """" & MAX_LAB.Text & """" & comma & """" & max_unit1_LAB.Text & """" & Chr(13) & Chr(10)))
-		obj.Write(("""Minimum:""" & comma & """" & MIN_LAB.Text & """" & comma & """" & mIN_unit1_LAB.Text & """" & Chr(13) & Chr(10)))
+		obj.Write(("""Minimum:""" & comma & """" & MIN_LAB.Text & """" & comma & """" & MIN_unit1_LAB.Text & """" & Chr(13) & Chr(10)))
 		obj.Write(("""Average:""" & comma & """" & avge_lab.Text & """" & comma & """" & avge_unit.Text & """" & Chr(13) & Chr(10)))
 		If offset_lab.Text <> "-----" Then
 			' Splits "value unit" at the first space, e.g. "1.5 nF" gives "1.5 " and "nF".

@@ -5,7 +5,7 @@ Partial Public Class Form1
 ''' Keeps only the digits in TB_Buffer and bounds the value to 1..65515. For example, "12a3" becomes
 ''' "123", while "70000" or an empty or all-zero entry becomes "65515".
 ''' </summary>
-Private Sub mgpnzj()
+Private Sub CheckBuffer()
 Dim int1 As Long
 Dim Q1 As String
 Dim tmpL As String

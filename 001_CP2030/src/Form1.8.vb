@@ -618,8 +618,8 @@ Partial Public Class Form1
                             ' Format1 and Multiplier1 set here are also what states 30 and 31
                             ' later use to place the decimal point in the limits. Multiplier1 must
                             ' be set before the division below.
-                            Format1 = CheckFormat(exp, mado)
-                            Multiplier1 = CheckMultiplier(exp, mado)
+                            Format1 = CheckFormat(exp, model)
+                            Multiplier1 = CheckMultiplier(exp, model)
 
                             ' Val reads a leading number, spaces and exponent included, and gives
                             ' 0 when there is none, so a blank value shows as zero.
@@ -660,8 +660,8 @@ Partial Public Class Form1
                             FUNC_T = inputdata
                             tol_str = FUNC_T
 
-                            Format1 = CheckFormat(exp, mado)
-                            Multiplier1 = CheckMultiplier(exp, mado)
+                            Format1 = CheckFormat(exp, model)
+                            Multiplier1 = CheckMultiplier(exp, model)
 
                             LIM_Var = Val(tol_str)
                             LIM_Var = LIM_Var / Exponent(Multiplier1)

@@ -164,7 +164,7 @@ Partial Public Class Form1
                 Else
                     ' An XON received while the state is not 1 (no pause pending, or "*E" seen
                     ' during it) marks the data as bad.
-                    eorrdata1 = True
+                    errordata1 = True
                     Xon_Xoff = 0
                 End If
                 xoffTime.Enabled = False
@@ -176,7 +176,7 @@ Partial Public Class Form1
             If Xon_Xoff = 1 Then
                 Xon_Xoff = 0
             Else
-                eorrdata1 = True
+                errordata1 = True
                 Xon_Xoff = 0
             End If
             xoffTime.Enabled = False

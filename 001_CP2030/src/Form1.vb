@@ -125,13 +125,13 @@ Partial Public Class Form1
     Dim strAry, strAry1, settingAry, STAT_FETC_CONF As System.Array       ' UPDATE 
     Dim Auto1, Auto2, StartRecord, datacls, UserMove As Boolean
     Dim range1mouseb, ReDo, mous, DBCScode, Europe, Japan As Boolean
-    Dim system279, windos32 As Boolean
+    Dim system279, windows32 As Boolean
     Dim err, gtime, posi, posiok As Boolean
     Dim autook, autook3 As Boolean
     Dim TimeAry(21) As Integer   'UPDATE
     Dim FrequencyAry(21) As Integer   'UPDATE
     Dim timesys, timesys1 As Double
-    Dim key, box, loopkey, loopkey1, eorrdata1, wheel, keyd As Boolean
+    Dim key, box, loopkey, loopkey1, errordata1, wheel, keyd As Boolean
     Dim Connected, PosiCode As Integer
     Dim PrePosi, offlink, onlink, range1mouse As Integer
     ''' <summary>
@@ -166,7 +166,7 @@ Partial Public Class Form1
     Dim exp, exp1 As Integer
 #End Region
 
-    Dim mado As String
+    Dim model As String
     Dim rel_str, rel_str_base, tol_str, tol_str_base As String
     Dim FUNC_B As Boolean
     Dim FUNC_T As String
@@ -229,7 +229,7 @@ Partial Public Class Form1
     Friend WithEvents avge_lab As System.Windows.Forms.Label
     Friend WithEvents aver_lab As System.Windows.Forms.Label
     Friend WithEvents offset_lab As System.Windows.Forms.Label
-    Friend WithEvents mIN_unit1_LAB As System.Windows.Forms.Label
+    Friend WithEvents MIN_unit1_LAB As System.Windows.Forms.Label
     Friend WithEvents max_unit1_LAB As System.Windows.Forms.Label
     Friend WithEvents hilimit_lab As System.Windows.Forms.Label
     Friend WithEvents MIN_LAB As System.Windows.Forms.Label
@@ -262,12 +262,12 @@ Partial Public Class Form1
     Friend WithEvents Label11 As System.Windows.Forms.Label
     Friend WithEvents ListView1 As System.Windows.Forms.ListView
     Friend WithEvents BN_Clear As System.Windows.Forms.Button
-    Friend WithEvents xxxxx As System.Windows.Forms.Label
+    Friend WithEvents LB_Instrument As System.Windows.Forms.Label
     Friend WithEvents BN_Stop As System.Windows.Forms.Button
     Friend WithEvents GroupBox9 As System.Windows.Forms.GroupBox
     Friend WithEvents BN_Manual As System.Windows.Forms.Button
     Friend WithEvents Primary As System.Windows.Forms.ColumnHeader
-    Friend WithEvents list_nuitl As System.Windows.Forms.ColumnHeader
+    Friend WithEvents list_unit As System.Windows.Forms.ColumnHeader
     Friend WithEvents GroupBox6 As System.Windows.Forms.GroupBox
     Friend WithEvents GroupBox8 As System.Windows.Forms.GroupBox
     Friend WithEvents LB_Note2 As System.Windows.Forms.Label

@@ -38,10 +38,10 @@ Module Math
     ''' <summary>
     ''' Display format chosen by exponent and model code. A model code not listed returns Nothing.
     ''' </summary>
-    Public Function CheckFormat(ByVal exp As Integer, ByVal MADO2 As String) As String
+    Public Function CheckFormat(ByVal exp As Integer, ByVal model As String) As String
 
         On Error Resume Next
-        Select Case MADO2
+        Select Case model
             ' Steps of 3 in the exponent repeat the same digit layout, e.g. -3 gives "0.000" and
             ' -1 gives "000.0".
             Case "178", "179", "278", "279", "P3", "P4"
@@ -94,12 +94,12 @@ Module Math
     ''' Prefix for an exponent. E128B bands sit one step higher than the others: -3 to -1 has no
     ''' prefix there, against -4 to -2 elsewhere.
     ''' </summary>
-    Public Function CheckMultiplier(ByVal exp As Integer, ByVal MADO3 As String) As String
+    Public Function CheckMultiplier(ByVal exp As Integer, ByVal model As String) As String
 
         On Error Resume Next
         'Multiplier
 
-        Select Case MADO3
+        Select Case model
             Case "E128B"
                 Select Case exp
                     Case -15, -14, -13

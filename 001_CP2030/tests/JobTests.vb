@@ -12,7 +12,7 @@ Public Class JobTests
             Dim form = h.Open()
             Assert.Equal("47.00", form.TextBox1.Text)
             Assert.Equal("nF", form.LB_unit1.Text)
-            Assert.Equal("Stand-in E128B, S/N: 00000001", form.xxxxx.Text)
+            Assert.Equal("Stand-in E128B, S/N: 00000001", form.LB_Instrument.Text)
             Assert.Equal(10, form.CB_Range1.Items.Count)
             Assert.True(form.GroupBox1.Visible)
         End Using

@@ -80,7 +80,7 @@ Public Class RuleTests
         Using form As New Form1()
             For Each pair In {({"12a3", "123"}), ({"70000", "65515"}), ({"0", "65515"}), ({"", "65515"})}
                 form.TB_Buffer.Text = pair(0)
-                [Call](form, "mgpnzj")
+                [Call](form, "CheckBuffer")
                 Assert.Equal(pair(1), form.TB_Buffer.Text)
             Next
         End Using
