@@ -21,17 +21,17 @@ Partial Public Class Form1
             End If
             ' Empty readings, or readings matching one of these four strings, are not logged and
             ' leave the statistics unchanged.
-            If fetc1_str = "" Or TextBox1.Text = "" Or fetc1_str = "+9.90000000E+37" Or fetc1_str = "-9.90000000E+37" Or _
+            If fetc1_str = "" Or LB_Value1.Text = "" Or fetc1_str = "+9.90000000E+37" Or fetc1_str = "-9.90000000E+37" Or _
                fetc1_str = "-9.91000000E+37" Or fetc1_str = "+9.91000000E+37" Then Exit Sub
 
             With ListView1
-                Dim xx As ListViewItem
-                xx = .Items.Add(CStr(ListView1.Items.Count + 1))
-                xx.EnsureVisible()
+                Dim item As ListViewItem
+                item = .Items.Add(CStr(ListView1.Items.Count + 1))
+                item.EnsureVisible()
                 Dim tmp1 As String
                 tmp1 = LB_unit1.Text
-                xx.SubItems.Add(TextBox1.Text)
-                xx.SubItems.Add(tmp1)
+                item.SubItems.Add(LB_Value1.Text)
+                item.SubItems.Add(tmp1)
 
                 If TOL_Rad.Checked = True Or LIM_Rad.Checked = True Then
                     ' When auto recording, the grade comes from tol_stat and lim_stat rather than
@@ -41,21 +41,21 @@ Partial Public Class Form1
                     If AUTORUN_B = True Then
                         If TOL_Rad.Checked = True Then
                             If tol_stat = 1 Then
-                                xx.SubItems.Add("Pass")
+                                item.SubItems.Add("Pass")
                                 PASSSN = PASSSN + 1
                             Else
-                                xx.SubItems.Add("Fail")
+                                item.SubItems.Add("Fail")
                                 errorSN = errorSN + 1
                             End If
                         Else
                             If lim_stat = 1 Then
-                                xx.SubItems.Add("GO")
+                                item.SubItems.Add("GO")
                                 PASSSN = PASSSN + 1
                             ElseIf lim_stat = 2 Then
-                                xx.SubItems.Add("NG/Lo")
+                                item.SubItems.Add("NG/Lo")
                                 errorSN = errorSN + 1
                             ElseIf lim_stat = 3 Then
-                                xx.SubItems.Add("NG/Hi")
+                                item.SubItems.Add("NG/Hi")
                                 errorSN = errorSN + 1
                             End If
                         End If
@@ -72,19 +72,19 @@ Partial Public Class Form1
                                         ' passes at 5% and fails at 1%.
                                         If (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) > 0.01 Or _
                                            (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) < -0.01 Then
-                                            xx.SubItems.Add("Fail")
+                                            item.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else
-                                            xx.SubItems.Add("Pass")
+                                            item.SubItems.Add("Pass")
                                             PASSSN = PASSSN + 1
                                         End If
                                     Else
                                         If (Val(DISP_FETC1_STR) - Val(tol_str)) / (Val(tol_str)) > 0.01 Or _
                                            (Val(DISP_FETC1_STR) - Val(tol_str)) / (Val(tol_str)) < -0.01 Then
-                                            xx.SubItems.Add("Fail")
+                                            item.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else
-                                            xx.SubItems.Add("Pass")
+                                            item.SubItems.Add("Pass")
                                             PASSSN = PASSSN + 1
                                         End If
                                     End If
@@ -93,19 +93,19 @@ Partial Public Class Form1
                                     If REL_Rad.Checked = True Then
                                         If (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) > 0.05 Or _
                                            (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) < -0.05 Then
-                                            xx.SubItems.Add("Fail")
+                                            item.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else
-                                            xx.SubItems.Add("Pass")
+                                            item.SubItems.Add("Pass")
                                             PASSSN = PASSSN + 1
                                         End If
                                     Else
                                         If (Val(DISP_FETC1_STR) - Val(tol_str)) / (Val(tol_str)) > 0.05 Or _
                                            (Val(DISP_FETC1_STR) - Val(tol_str)) / (Val(tol_str)) < -0.05 Then
-                                            xx.SubItems.Add("Fail")
+                                            item.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else
-                                            xx.SubItems.Add("Pass")
+                                            item.SubItems.Add("Pass")
                                             PASSSN = PASSSN + 1
                                         End If
                                     End If
@@ -114,19 +114,19 @@ Partial Public Class Form1
                                     If REL_Rad.Checked = True Then
                                         If (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) > 0.1 Or _
                                        (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) < -0.1 Then
-                                            xx.SubItems.Add("Fail")
+                                            item.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else
-                                            xx.SubItems.Add("Pass")
+                                            item.SubItems.Add("Pass")
                                             PASSSN = PASSSN + 1
                                         End If
                                     Else
                                         If (Val(DISP_FETC1_STR) - Val(tol_str)) / (Val(tol_str)) > 0.1 Or _
                                    (Val(DISP_FETC1_STR) - Val(tol_str)) / (Val(tol_str)) < -0.1 Then
-                                            xx.SubItems.Add("Fail")
+                                            item.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else
-                                            xx.SubItems.Add("Pass")
+                                            item.SubItems.Add("Pass")
                                             PASSSN = PASSSN + 1
                                         End If
                                     End If
@@ -134,19 +134,19 @@ Partial Public Class Form1
                                     If REL_Rad.Checked = True Then
                                         If (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) > 0.2 Or _
                                       (Val(DISP_FETC1_STR) + Val(rel_str) - Val(tol_str)) / (Val(tol_str)) < -0.2 Then
-                                            xx.SubItems.Add("Fail")
+                                            item.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else
-                                            xx.SubItems.Add("Pass")
+                                            item.SubItems.Add("Pass")
                                             PASSSN = PASSSN + 1
                                         End If
                                     Else
                                         If (Val(DISP_FETC1_STR) - Val(tol_str)) / (Val(tol_str)) > 0.2 Or _
                                                           (Val(DISP_FETC1_STR) - Val(tol_str)) / (Val(tol_str)) < -0.2 Then
-                                            xx.SubItems.Add("Fail")
+                                            item.SubItems.Add("Fail")
                                             errorSN = errorSN + 1
                                         Else
-                                            xx.SubItems.Add("Pass")
+                                            item.SubItems.Add("Pass")
                                             PASSSN = PASSSN + 1
                                         End If
                                     End If
@@ -161,13 +161,13 @@ Partial Public Class Form1
                                 limit_val = (Val(DISP_FETC1_STR)) / (10 ^ exp)
                             End If
                             If limit_val > Val(LIMUP_t) Then
-                                xx.SubItems.Add("NG/Hi")
+                                item.SubItems.Add("NG/Hi")
                                 errorSN = errorSN + 1
                             ElseIf limit_val < Val(LIMLO_t) Then
-                                xx.SubItems.Add("NG/Lo")
+                                item.SubItems.Add("NG/Lo")
                                 errorSN = errorSN + 1
                             Else
-                                xx.SubItems.Add("GO")
+                                item.SubItems.Add("GO")
                                 PASSSN = PASSSN + 1
                             End If
                         End If
@@ -232,19 +232,19 @@ Partial Public Class Form1
         If DISP_FETC1_STR <> "" And DISP_FETC1_STR <> "+9.90000000E+37" And DISP_FETC1_STR <> "+9.91000000E+37" And DISP_FETC1_STR <> "-9.90000000E+37" AndAlso fetc1_str <> "+9.91000000E+37" Then
             If Val(DISP_FETC1_STR) > Val(inputmax) Then
                 inputmax = DISP_FETC1_STR
-                MAX_LAB.Text = TextBox1.Text
+                MAX_LAB.Text = LB_Value1.Text
                 max_unit1_LAB.Text = LB_unit1.Text
             End If
             If Val(DISP_FETC1_STR) < Val(inputmin) Then
                 inputmin = DISP_FETC1_STR
-                MIN_LAB.Text = TextBox1.Text
+                MIN_LAB.Text = LB_Value1.Text
                 MIN_unit1_LAB.Text = LB_unit1.Text
             End If
         End If
-        Dim xx As Integer
-        xx = ListView1.Items.Count - 1
-        avgevalue = ListView1.Items(xx).SubItems(1).Text
-        avgeunit = Mid(ListView1.Items(xx).SubItems(2).Text, 1, 1)
+        Dim last As Integer
+        last = ListView1.Items.Count - 1
+        avgevalue = ListView1.Items(last).SubItems(1).Text
+        avgeunit = Mid(ListView1.Items(last).SubItems(2).Text, 1, 1)
 
         ' avge_do1 is a running sum of every logged value. Each value is scaled by Exponent of the
         ' first letter of its unit text, so readings in different units add on one scale.

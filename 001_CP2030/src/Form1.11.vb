@@ -60,7 +60,7 @@ Partial Public Class Form1
             FUNC_B = False
             delay_b = False
             posi = True
-            LB_unit1.Text = "" : TextBox1.Text = ""
+            LB_unit1.Text = "" : LB_Value1.Text = ""
             TOL_FORM.Enabled = True
             limhi.Visible = True
             limhi.Image = System.Drawing.Image.FromFile(AppPath + "BASE.BMP")
@@ -98,11 +98,11 @@ Partial Public Class Form1
             ' The instrument is switched only when Xon_Xoff is 0 and Connected is 1. Otherwise the
             ' check is undone in the Else below.
             If Xon_Xoff = 0 And Connected = 1 Then
-                ' For steps 0 to 5 the flag matching that step is reset before chief_Boolean is
+                ' For steps 0 to 5 the flag matching that step is reset before chief_state is
                 ' reassigned. Any other step leaves every flag as it is.
-                Select Case chief_Boolean
+                Select Case chief_state
                     Case 0 To 5
-                        Select Case chief_Boolean
+                        Select Case chief_state
                             Case 0 : mod_b = False
                             Case 1 : idn_b = False
                             Case 2 : stat_b = False
@@ -113,9 +113,9 @@ Partial Public Class Form1
                 End Select
 
                 If Connected = 1 Then
-                    chief_Boolean = 22
+                    chief_state = 22
                 Else
-                    chief_Boolean = 3
+                    chief_state = 3
                 End If
 
                 ' Cached reply strings are emptied so nothing read under the previous mode carries
@@ -147,7 +147,7 @@ Partial Public Class Form1
                 TOL_RANGE.SelectedIndex = 1
 
                 posi = True
-                LB_unit1.Text = "" : TextBox1.Text = "" : REL_LAB.Text = "" : TOL_LAB.Text = ""
+                LB_unit1.Text = "" : LB_Value1.Text = "" : REL_LAB.Text = "" : TOL_LAB.Text = ""
                 limhi.Visible = True
                 limhi.Image = System.Drawing.Image.FromFile(AppPath + "BASE.BMP")
                 limlo.Visible = True
@@ -227,7 +227,7 @@ Partial Public Class Form1
         If LIM_Rad.Checked = True Then
             LONG_LAB.Visible = False
             UPNG_LAB.Visible = False
-            LB_unit1.Text = "" : TextBox1.Text = ""
+            LB_unit1.Text = "" : LB_Value1.Text = ""
             LIMUP_LAB.Text = "" : LIMLO_LAB.Text = ""
             limhi.Visible = True
             limhi.Image = System.Drawing.Image.FromFile(AppPath + "LIMHI.BMP")
@@ -268,9 +268,9 @@ Partial Public Class Form1
                 ' replies are reset.
                 If AxMSComm1.PortOpen Then Call SetInput("CALC:FUNC LIM", "") 'SEND COMMEND TO INSTRUMENT
 
-                Select Case chief_Boolean
+                Select Case chief_state
                     Case 0 To 5
-                        Select Case chief_Boolean
+                        Select Case chief_state
                             Case 0 : mod_b = False
                             Case 1 : idn_b = False
                             Case 2 : stat_b = False
@@ -321,7 +321,7 @@ Partial Public Class Form1
                 LIM_MODE.Items.Add("24")
                 LIM_MODE.Items.Add("25")
 
-                chief_Boolean = 25
+                chief_state = 25
                 offlink = 2
                 vblf_runtime = 0
 
@@ -334,7 +334,7 @@ Partial Public Class Form1
                 LONG_LAB.Visible = False
                 UPNG_LAB.Visible = False
                 posi = True
-                LB_unit1.Text = "" : TextBox1.Text = "" : REL_LAB.Text = "" : TOL_LAB.Text = ""
+                LB_unit1.Text = "" : LB_Value1.Text = "" : REL_LAB.Text = "" : TOL_LAB.Text = ""
                 LIMUP_LAB.Text = "" : LIMLO_LAB.Text = ""
 
                 limhi.Visible = True
@@ -421,7 +421,7 @@ Partial Public Class Form1
             End If
 
             rel_str = ""
-            LB_unit1.Text = "" : TextBox1.Text = ""
+            LB_unit1.Text = "" : LB_Value1.Text = ""
             REL_LAB.Visible = True
 
         Else
@@ -456,9 +456,9 @@ Partial Public Class Form1
         If REL_Rad.Checked = True Then
             ' Only Xon_Xoff gates relative mode; Connected is not tested here.
             If Xon_Xoff = 0 Then
-                Select Case chief_Boolean
+                Select Case chief_state
                     Case 0 To 5
-                        Select Case chief_Boolean
+                        Select Case chief_state
                             Case 0 : mod_b = False
                             Case 1 : idn_b = False
                             Case 2 : stat_b = False
@@ -467,7 +467,7 @@ Partial Public Class Form1
                             Case 5 : conf1_b = False
                         End Select
                 End Select
-                chief_Boolean = 20
+                chief_state = 20
                 stat_str = ""
                 conf1_str = ""
                 conf2_str = ""
@@ -485,7 +485,7 @@ Partial Public Class Form1
                     limhi.Image = System.Drawing.Image.FromFile(AppPath + "OFFSET.BMP")
                 End If
                 rel_str = ""
-                LB_unit1.Text = "" : TextBox1.Text = ""
+                LB_unit1.Text = "" : LB_Value1.Text = ""
                 REL_LAB.Visible = True
                 ' The function command is sent last, after the step state is reset.
                 If AxMSComm1.PortOpen Then Call SetInput("CALC:FUNC NULL", "") 'SEND COMMEND TO INSTRUMENT

@@ -56,7 +56,7 @@ Partial Public Class Form1
         ' Display: the reading, its unit, the port and battery icons and the mode flags.
         Me.GroupBox10 = New System.Windows.Forms.GroupBox()
         Me.LB_Instrument = New System.Windows.Forms.Label()
-        Me.TextBox1 = New System.Windows.Forms.Label()
+        Me.LB_Value1 = New System.Windows.Forms.Label()
         Me.LB_unit1 = New System.Windows.Forms.Label()
         Me.RS232 = New System.Windows.Forms.Label()
         Me.BAT = New System.Windows.Forms.Label()
@@ -65,15 +65,15 @@ Partial Public Class Form1
         Me.LIM_S = New System.Windows.Forms.Label()
         Put(Me, Me.GroupBox10, "Display", 8, 58, 380, 128)
         Put(Me.GroupBox10, Me.LB_Instrument, "", 10, 18, 360, 16)
-        Put(Me.GroupBox10, Me.TextBox1, "", 10, 34, 260, 56)
+        Put(Me.GroupBox10, Me.LB_Value1, "", 10, 34, 260, 56)
         Put(Me.GroupBox10, Me.LB_unit1, "", 276, 46, 96, 36)
         Put(Me.GroupBox10, Me.RS232, "", 10, 96, 40, 24)
         Put(Me.GroupBox10, Me.BAT, "", 56, 96, 40, 24)
         Put(Me.GroupBox10, Me.REL_S, "REL", 120, 100, 40, 18)
         Put(Me.GroupBox10, Me.TOL_S, "TOL", 166, 100, 40, 18)
         Put(Me.GroupBox10, Me.LIM_S, "LIM", 212, 100, 40, 18)
-        Me.TextBox1.Font = New System.Drawing.Font("Times New Roman", 36.0!, System.Drawing.FontStyle.Bold)
-        Me.TextBox1.TextAlign = System.Drawing.ContentAlignment.MiddleRight
+        Me.LB_Value1.Font = New System.Drawing.Font("Times New Roman", 36.0!, System.Drawing.FontStyle.Bold)
+        Me.LB_Value1.TextAlign = System.Drawing.ContentAlignment.MiddleRight
         Me.LB_unit1.Font = New System.Drawing.Font("Times New Roman", 20.0!, System.Drawing.FontStyle.Bold)
         Me.BAT.Visible = False
 

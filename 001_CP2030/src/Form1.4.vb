@@ -84,7 +84,7 @@ Partial Public Class Form1
         GroupBox1.Text = "Input"
 
         GroupBox4.Enabled = True
-        TextBox1.Visible = True
+        LB_Value1.Visible = True
         Label2.Visible = True
         max_unit1_LAB.Visible = True
         MIN_unit1_LAB.Visible = True
@@ -163,7 +163,7 @@ Partial Public Class Form1
                 Me.LB_COM.ForeColor = System.Drawing.Color.Red
                 limlo.Visible = False
                 limhi.Visible = False
-                TextBox1.Text = ""
+                LB_Value1.Text = ""
                 LB_unit1.Text = ""
                 UPNG_LAB.Visible = False
                 LONG_LAB.Visible = False
@@ -193,7 +193,7 @@ Partial Public Class Form1
         ' are cleared before leaving. sec1time is then not reset.
         If statusRead = False Then
             gtime = True
-            TextBox1.Text = ""
+            LB_Value1.Text = ""
             LB_unit1.Text = ""
 
             If REL_LAB.Visible = True Then
@@ -234,9 +234,9 @@ Partial Public Class Form1
                 End If
             End If
 
-            ' A reading is processed only when it is 15 characters long and chief_Boolean is above
+            ' A reading is processed only when it is 15 characters long and chief_state is above
             ' 2.
-            If fetc1_str <> "" AndAlso chief_Boolean > 2 AndAlso Len(fetc1_str) = 15 Then
+            If fetc1_str <> "" AndAlso chief_state > 2 AndAlso Len(fetc1_str) = 15 Then
                 VALUE_SUB()
 
                 ' The font is reset to 24 pt on every tick. The "---" cases below raise it to 48
@@ -410,7 +410,7 @@ Partial Public Class Form1
                 ' On the first auto pass this only arms autook3. Format1 and Multiplier1 keep
                 ' whatever values they already had.
                 autook3 = True
-                TextBox1.Text = ""
+                LB_Value1.Text = ""
 
             End If
 
@@ -422,37 +422,37 @@ Partial Public Class Form1
 
 
         ' The reading is divided by the factor Math.Exponent gives for the prefix, so that
-        ' TextBox1 and the prefix in LB_unit1 agree.
+        ' LB_Value1 and the prefix in LB_unit1 agree.
         ValueDisp1 = ValueRec1 / Math.Exponent(Multiplier1)
 
 
-        TextBox1.Text = Format(ValueDisp1, Format1)
+        LB_Value1.Text = Format(ValueDisp1, Format1)
         LB_unit1.Text = Multiplier1 & Unit1
 
         ' Overload markers replace the formatted number with "OL" or "-OL".
         If (InStr(fetc1_str, "+9.90000000E+37") > 0) Then
-            TextBox1.Text = "OL"
+            LB_Value1.Text = "OL"
         End If
 
         If (InStr(fetc1_str, "-9.90000000E+37") > 0) Then
-            TextBox1.Text = "-OL"
+            LB_Value1.Text = "-OL"
         End If
 
         ' Dashes match the width of Format1. A format not listed here leaves the formatted number
         ' showing.
         If (InStr(fetc1_str, "+9.91000000E+37") > 0) Then
             If Format1 = "#0.000" Then
-                TextBox1.Text = "--.---"
+                LB_Value1.Text = "--.---"
             ElseIf Format1 = "#00.00" Then
-                TextBox1.Text = "---.--"
+                LB_Value1.Text = "---.--"
             ElseIf Format1 = "#000.0" Then
-                TextBox1.Text = "----.-"
+                LB_Value1.Text = "----.-"
             ElseIf Format1 = "#.0000" Then
-                TextBox1.Text = "-.----"
+                LB_Value1.Text = "-.----"
             ElseIf Format1 = ".00000" Then
-                TextBox1.Text = ".-----"
+                LB_Value1.Text = ".-----"
             ElseIf Format1 = "#0000." Then
-                TextBox1.Text = "-----."
+                LB_Value1.Text = "-----."
             End If
 
         End If
@@ -462,7 +462,7 @@ Partial Public Class Form1
         ' on.
         If gtime = False Then
         Else
-            TextBox1.Text = ""
+            LB_Value1.Text = ""
             LB_unit1.Text = ""
         End If
 

@@ -25,7 +25,7 @@ Partial Public Class Form1
         comfailed = False
         ' A change made by the user starts the handshake again, so CheckMeter does not take the
         ' replies of the port or settings left for those of the new one.
-        If sender IsNot Nothing Then chief_Boolean = 0
+        If sender IsNot Nothing Then chief_state = 0
 
         ' The port is closed first because MSComm refuses a new CommPort while the port is open.
         AxMSComm1.PortOpen = False
@@ -63,7 +63,7 @@ Partial Public Class Form1
 #Region "Check Instrument"
     ''' <summary>
     ''' Returns 1 for a recognized E128A or E128B. Returns 2 when the port is open but the model is
-    ''' not recognized or chief_Boolean is below 2, and 3 when the port is closed.
+    ''' not recognized or chief_state is below 2, and 3 when the port is closed.
     ''' </summary>
     Private Function CheckMeter(ByVal str As String) As Integer
         'ATTENZIONE  ALGORITMO CHECK METER
@@ -73,7 +73,7 @@ Partial Public Class Form1
         On Error Resume Next
 
         If AxMSComm1.PortOpen Then
-            If chief_Boolean >= 2 Then
+            If chief_state >= 2 Then
                 tmp1 = mod_str.Split(",")
                 model = tmp1(0)
                 ' The 17th character of stat_str plus 1; a non-digit there gives PosiCode 1.
@@ -87,7 +87,7 @@ Partial Public Class Form1
                 'OK
             End If
             gtime = True
-            TextBox1.Text = ""
+            LB_Value1.Text = ""
             LB_unit1.Text = ""
             Return 2
 instrument_ok:
@@ -122,7 +122,7 @@ instrument_ok:
             range1mouse = 20
             UpdateRange1("C")
             UpdateDisplay()
-            TextBox1.Text = ""
+            LB_Value1.Text = ""
             LB_unit1.Text = ""
             Return 1
         Else
@@ -150,7 +150,7 @@ instrument_ok:
             End Select
             PrePosi = PosiCode
             gtime = True
-            TextBox1.Text = ""
+            LB_Value1.Text = ""
             LB_unit1.Text = ""
             loopRotary1 = False
             rest = False

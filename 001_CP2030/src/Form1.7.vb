@@ -114,7 +114,7 @@ End Sub
         xonxoff()
 
 
-        Select Case chief_Boolean
+        Select Case chief_state
             
 
         ' power on os mode
@@ -139,9 +139,9 @@ End Sub
                 End If
             Else
                 Call Rx()
-                ' The jump happens only after Rx has cleared mod_b and moved chief_Boolean to 1.
+                ' The jump happens only after Rx has cleared mod_b and moved chief_state to 1.
                 ' Until then this branch just calls Rx on each tick.
-                If Not mod_b And chief_Boolean = 1 Then GoTo line37
+                If Not mod_b And chief_state = 1 Then GoTo line37
             End If
             Exit Sub
         Case 1
@@ -151,7 +151,7 @@ End Sub
                 If delay_b Then Exit Sub
             Else
                 Call Rx()
-                If Not idn_b And chief_Boolean = 2 Then GoTo line13
+                If Not idn_b And chief_state = 2 Then GoTo line13
                 Exit Sub
             End If
         Case 2
@@ -161,7 +161,7 @@ End Sub
                 If Not delay_b Then GoTo line13
             Else
                 Call Rx()
-                If Not stat_b And chief_Boolean = 3 Then GoTo line22
+                If Not stat_b And chief_state = 3 Then GoTo line22
             End If
             Exit Sub
         Case 3
@@ -171,7 +171,7 @@ End Sub
                 If Not delay_b Then GoTo line22
             Else
                 Call Rx()
-                If Not stat_b And chief_Boolean = 5 Then GoTo line31
+                If Not stat_b And chief_state = 5 Then GoTo line31
             End If
             Exit Sub
         Case 5
@@ -182,7 +182,7 @@ End Sub
             Else
                 Call Rx()
                 Call LOCKRANGE()
-                If Not conf1_b And chief_Boolean = 3 Then GoTo line22
+                If Not conf1_b And chief_state = 3 Then GoTo line22
             End If
             Exit Sub
     Case 20
@@ -199,7 +199,7 @@ End Sub
            If InStr(inputdata, "*E") > 0 Then
                 REL_Rad.Checked = Not REL_Rad.Checked
                 inputdata = ""
-                chief_Boolean = 3
+                chief_state = 3
                 GoTo line22
             End If
 
@@ -213,7 +213,7 @@ End Sub
                 Call Rx()
                 ' The status poll resumes only when Rx has cleared FUNC_B and set state 3, and
                 ' rel_str is also non-empty.
-                If Not FUNC_B And rel_str <> "" And chief_Boolean = 3 Then GoTo line22
+                If Not FUNC_B And rel_str <> "" And chief_state = 3 Then GoTo line22
       
         End If
         Exit Sub
@@ -231,7 +231,7 @@ End Sub
                 ' directly.
                 If REL_Rad.Checked Then limhi.Image = Image.FromFile(AppPath & "OFFSET.BMP")
                 inputdata = ""
-                chief_Boolean = 3
+                chief_state = 3
                 GoTo line22
             End If
 
@@ -242,7 +242,7 @@ End Sub
             End If
         Else
             Call Rx()
-            If Not FUNC_B And rel_str <> "" And chief_Boolean = 3 Then GoTo line22
+            If Not FUNC_B And rel_str <> "" And chief_state = 3 Then GoTo line22
             End If
         Exit Sub
     Case 25
@@ -257,7 +257,7 @@ End Sub
                 If REL_Rad.Checked Then limhi.Image = Image.FromFile(AppPath & "OFFSET.BMP")
 
                 inputdata = ""
-                chief_Boolean = 3
+                chief_state = 3
                 GoTo line22
             End If
             inputdata = ""
@@ -269,7 +269,7 @@ End Sub
         Else
             Call Rx()
 
-            If Not LIMMODE_B And rel_str <> "" And chief_Boolean = 3 Then GoTo line22
+            If Not LIMMODE_B And rel_str <> "" And chief_state = 3 Then GoTo line22
 
         End If
         Exit Sub
@@ -292,8 +292,8 @@ End Sub
             Call Rx()
             ' Once the upper-limit reply moves the state to 31, the lower-limit query goes out in
             ' the same tick, without a wait.
-            If Not LIMUP_B And chief_Boolean = 31 Then GoTo line44
-            If Not LIMUP_B And chief_Boolean = 3 Then GoTo line22
+            If Not LIMUP_B And chief_state = 31 Then GoTo line44
+            If Not LIMUP_B And chief_state = 3 Then GoTo line22
         End If
         Exit Sub
     Case 31
@@ -303,11 +303,11 @@ End Sub
             If Not delay_b Then GoTo line44
         Else
             Call Rx()
-            If Not LIMLO_B And chief_Boolean = 3 Then GoTo line22
+            If Not LIMLO_B And chief_state = 3 Then GoTo line22
         End If
         Exit Sub
     ' These states do nothing here, and read_with stays idle until something else sets
-    ' chief_Boolean.
+    ' chief_state.
     Case 4
         Exit Sub
     Case 6

@@ -12,7 +12,7 @@ Partial Public Class Form1
 
         Dim tol_stat_str As String
         Dim Rel_Var As Double
-        Dim LIM_Var As Double
+        Dim Tol_Var As Double
 
         Dim lim_str As String
 
@@ -48,12 +48,12 @@ Partial Public Class Form1
                 Exit Sub
             End If
 
-            ' chief_Boolean is the state of the reply parser: 0 expects the reply kept in mod_str,
+            ' chief_state is the state of the reply parser: 0 expects the reply kept in mod_str,
             ' 1 the one kept in idn_str, 2 the status alone, 3 and 5 the combined status, fetch
             ' and setup reply, 20 and 22 a 15-character value, 25 a two-character limit mode, 30
             ' and 31 five-digit upper and lower limits. Input that does not match the expected
             ' shape leaves the state unchanged.
-            Select Case chief_Boolean
+            Select Case chief_state
                 Case 0
                     '***********************************************************
                     '***********************************************************
@@ -82,7 +82,7 @@ Partial Public Class Form1
 
                             mod_str = inputdata
 
-                            chief_Boolean = chief_Boolean + 1
+                            chief_state = chief_state + 1
                             mod_b = False
                             offlink = 2
                         End If
@@ -104,7 +104,7 @@ Partial Public Class Form1
                             If test_str(3) <> "" Then
                                 idn_str = inputdata    '-->in the case of idn? this data come from CP2030
 
-                                chief_Boolean = chief_Boolean + 1
+                                chief_state = chief_state + 1
                                 idn_b = False
                                 offlink = 2
                             End If
@@ -127,7 +127,7 @@ Partial Public Class Form1
                             ' a non-digit gives 1.
                             PosiCode = Val(Mid(stat_str, 17, 1)) + 1
 
-                            chief_Boolean = chief_Boolean + 1
+                            chief_state = chief_state + 1
                             stat_b = False
                             offlink = 2
                         End If
@@ -375,12 +375,12 @@ Partial Public Class Form1
                                 ' pending lower limit request turns it to 31, and a pending upper
                                 ' limit request, checked last, wins with 30. State 30 then passes
                                 ' to 31 if the lower one is still pending.
-                                chief_Boolean = 5
+                                chief_state = 5
                                 If limsetlo_b Then
-                                    chief_Boolean = 31
+                                    chief_state = 31
                                 End If
                                 If limsetup_b Then
-                                    chief_Boolean = 30
+                                    chief_state = 30
                                 End If
 
                                 conf1_b = False
@@ -586,12 +586,12 @@ Partial Public Class Form1
 
                                 ' Returns to state 3, closing the 3/5 loop; the limit requests
                                 ' override it in the same order as in state 3.
-                                chief_Boolean = 3
+                                chief_state = 3
                                 If limsetlo_b Then
-                                    chief_Boolean = 31
+                                    chief_state = 31
                                 End If
                                 If limsetup_b Then
-                                    chief_Boolean = 30
+                                    chief_state = 30
                                 End If
 
                                 conf1_b = False
@@ -609,7 +609,7 @@ Partial Public Class Form1
 
                         If InStr(inputdata, vbLf) = 0 Then
 
-                            chief_Boolean = 3
+                            chief_state = 3
 
 
                             FUNC_T = inputdata
@@ -654,7 +654,7 @@ Partial Public Class Form1
                                 REL_Rad.Checked = False
 
                             End If
-                            chief_Boolean = 3
+                            chief_state = 3
                             LOCKRANGE_B = True
 
                             FUNC_T = inputdata
@@ -663,12 +663,12 @@ Partial Public Class Form1
                             Format1 = CheckFormat(exp, model)
                             Multiplier1 = CheckMultiplier(exp, model)
 
-                            LIM_Var = Val(tol_str)
-                            LIM_Var = LIM_Var / Exponent(Multiplier1)
+                            Tol_Var = Val(tol_str)
+                            Tol_Var = Tol_Var / Exponent(Multiplier1)
 
-                            REL_LAB.Text = Format(LIM_Var, Format1) & " " & Multiplier1 & Unit1
+                            REL_LAB.Text = Format(Tol_Var, Format1) & " " & Multiplier1 & Unit1
 
-                            tol_str_base = Format(LIM_Var, Format1) & " " & Multiplier1 & Unit1
+                            tol_str_base = Format(Tol_Var, Format1) & " " & Multiplier1 & Unit1
 
 
                             FUNC_B = False
@@ -692,7 +692,7 @@ Partial Public Class Form1
 
                             LOCKRANGE_B = True
 
-                            chief_Boolean = 3
+                            chief_state = 3
 
                             LIMMODE = inputdata
                             ' The mode arrives as two digits counted from 1, so "02" selects index
@@ -723,9 +723,9 @@ Partial Public Class Form1
 
                             limsetup_b = False
 
-                            chief_Boolean = 3
+                            chief_state = 3
                             If limsetlo_b Then
-                                chief_Boolean = 31
+                                chief_state = 31
                             End If
 
 
@@ -776,7 +776,7 @@ Partial Public Class Form1
                                 LIMSET_LO.Enabled = True
 
                             End If
-                            chief_Boolean = 3
+                            chief_state = 3
 
                             LIMLO_t = inputdata
 
@@ -827,7 +827,7 @@ Partial Public Class Form1
 
                         ' Link lost with the port still open: everything parsed so far is cleared,
                         ' parsing restarts from state 0, and Connected becomes 2.
-                        chief_Boolean = 0
+                        chief_state = 0
                         idn_b = False
                         idn_str = ""
 
@@ -851,7 +851,7 @@ Partial Public Class Form1
 
                     ' Clears the same flag that a successful reply in that state clears, so the
                     ' state is released even though nothing usable arrived.
-                    Select Case chief_Boolean
+                    Select Case chief_state
 
                         Case 0 : mod_b = False
                         Case 1 : idn_b = False
@@ -869,7 +869,7 @@ Partial Public Class Form1
                 Else
                     ' Port closed: the same reset happens at once, with no countdown, and
                     ' Connected becomes 3.
-                    chief_Boolean = 0
+                    chief_state = 0
                     idn_b = False
                     idn_str = ""
 
@@ -899,7 +899,7 @@ Partial Public Class Form1
                 inputdata = ""
 
 
-                Select Case chief_Boolean
+                Select Case chief_state
 
                     Case 0 : mod_b = False
                     Case 1 : idn_b = False

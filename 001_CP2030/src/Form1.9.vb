@@ -27,7 +27,7 @@ Partial Public Class Form1
                 ' current state is dropped and the partly collected reply strings are cleared.
                 loopRotary1 = True
 
-                Select Case chief_Boolean
+                Select Case chief_state
                     Case 0 'aomod
                         mod_b = False
                     Case 1 'aoidn
@@ -48,15 +48,15 @@ Partial Public Class Form1
                 fetc2_str = ""
                 posi = True
                 gtime = True
-                LB_unit1.Text = "" : TextBox1.Text = ""
+                LB_unit1.Text = "" : LB_Value1.Text = ""
                 rotary_b = True
 
 
                 ' An "*E" answer to state 20, 22 or 25, or one that arrives while limopen_b is
                 ' set, means the setting was refused. The relative and tolerance display falls
                 ' back to match whichever mode boxes are still checked.
-                If (chief_Boolean = 20 Or chief_Boolean = 22 Or chief_Boolean = 25 Or limopen_b) And InStr(inputdata, "*E") > 0 Then
-                    Select Case chief_Boolean
+                If (chief_state = 20 Or chief_state = 22 Or chief_state = 25 Or limopen_b) And InStr(inputdata, "*E") > 0 Then
+                    Select Case chief_state
                         Case 20
                             If LIM_Rad.Checked = False And TOL_Rad.Checked = False Then
                                 rel_str = ""
@@ -101,21 +101,21 @@ Partial Public Class Form1
                     posi = False
                     gtime = True
 
-                    chief_Boolean = 3
+                    chief_state = 3
                     stat_str = ""
                     conf1_str = ""
                     conf2_str = ""
                     fetc1_str = ""
                     fetc2_str = ""
 
-                    LB_unit1.Text = "" : TextBox1.Text = ""
+                    LB_unit1.Text = "" : LB_Value1.Text = ""
                 End If
                 ' Whatever ran above, the next state depends only on Connected: 3 when connected,
                 ' otherwise 0.
                 If Connected = 1 Then
-                    chief_Boolean = 3
+                    chief_state = 3
                 Else
-                    chief_Boolean = 0
+                    chief_state = 0
                 End If
             End If
 
@@ -200,10 +200,10 @@ Partial Public Class Form1
     Private Sub LOCKRANGE()
         Dim cb_range_int As Long
         If LOCKRANGE_B = False Then Exit Sub
-        Dim Leftc1_int As Long
+        Dim conf1_exp As Long
 
-        Leftc1_int = Val(Strings.Right(conf1_str, 4))
-        Select Case Leftc1_int
+        conf1_exp = Val(Strings.Right(conf1_str, 4))
+        Select Case conf1_exp
             Case -13
                 cb_range_int = 1 '1OHM
             Case -12
@@ -271,7 +271,7 @@ Partial Public Class Form1
                 Call SetInput("CALC:LIM:MODE ", LIMMODE)
             End If
 
-            Select Case chief_Boolean
+            Select Case chief_state
                 Case 0 'aomod
                     mod_b = False
                 Case 1 'aoidn
@@ -287,7 +287,7 @@ Partial Public Class Form1
             End Select
             ' The pending flag for the old state is dropped before moving to state 30, and the
             ' limit values are cleared, so both limits have to be set again.
-            chief_Boolean = 30
+            chief_state = 30
             FUNC_B = False
             LIMUP_B = False
             LIMLO_B = False
@@ -297,7 +297,7 @@ Partial Public Class Form1
             delay_b = False
             vblf_runtime = 0
             offlink = 2
-            LB_unit1.Text = "" : TextBox1.Text = ""
+            LB_unit1.Text = "" : LB_Value1.Text = ""
             LIMUP_LAB.Text = "" : LIMLO_LAB.Text = ""
         End If
 

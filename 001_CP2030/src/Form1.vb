@@ -149,7 +149,7 @@ Partial Public Class Form1
 
 
 #Region "   連線 "
-    Dim chief_Boolean As Long
+    Dim chief_state As Long
     Dim inputdata, idn_str, mod_str, temp_str, stat_str, fetc1_str, fetc2_str As String
     Dim conf1_str, conf2_str, sour_str As String
     Dim idn_b, mod_b, temp_b, stat_b, fetc1_b, fetc2_b, conf1_b, conf2_b As Boolean
@@ -223,7 +223,7 @@ Partial Public Class Form1
     Friend WithEvents BAT As System.Windows.Forms.Label
     Friend WithEvents RS232 As System.Windows.Forms.Label
     Friend WithEvents LB_unit1 As System.Windows.Forms.Label
-    Friend WithEvents TextBox1 As System.Windows.Forms.Label
+    Friend WithEvents LB_Value1 As System.Windows.Forms.Label
     Friend WithEvents avge_unit As System.Windows.Forms.Label
     Friend WithEvents amount_lab As System.Windows.Forms.Label
     Friend WithEvents avge_lab As System.Windows.Forms.Label

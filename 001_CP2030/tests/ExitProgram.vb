@@ -8,7 +8,7 @@ Module ExitProgram
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
                                    Dim form = Application.OpenForms.OfType(Of CP_2030.Form1)().FirstOrDefault()
-                                   If form Is Nothing OrElse Not form.LB_COM.Text.EndsWith("Connected") OrElse form.TextBox1.Text = "" Then Return
+                                   If form Is Nothing OrElse Not form.LB_COM.Text.EndsWith("Connected") OrElse form.LB_Value1.Text = "" Then Return
                                    timer.Stop()
                                    Harness.Answering(form, args(0), Sub() form.MU_Exit.PerformClick())
                                End Sub

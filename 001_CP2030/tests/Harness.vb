@@ -67,7 +67,7 @@ Friend NotInheritable Class Harness
     Public Function Open() As CP_2030.Form1
         Form = New CP_2030.Form1()
         Form.Show()
-        WaitFor(Function() Form.LB_COM.Text.EndsWith("Connected") AndAlso Form.TextBox1.Text <> "", 60, "Connected and a reading")
+        WaitFor(Function() Form.LB_COM.Text.EndsWith("Connected") AndAlso Form.LB_Value1.Text <> "", 60, "Connected and a reading")
         Return Form
     End Function
 

@@ -10,7 +10,7 @@ Public Class JobTests
     Public Sub StartConnectAndShowTheReading()
         Using h As New Harness("4.7E-08")
             Dim form = h.Open()
-            Assert.Equal("47.00", form.TextBox1.Text)
+            Assert.Equal("47.00", form.LB_Value1.Text)
             Assert.Equal("nF", form.LB_unit1.Text)
             Assert.Equal("Stand-in E128B, S/N: 00000001", form.LB_Instrument.Text)
             Assert.Equal(10, form.CB_Range1.Items.Count)
@@ -22,7 +22,7 @@ Public Class JobTests
     Public Sub OverloadAndLowBatteryAreShown()
         Using h As New Harness("OL", "E128B lowbat")
             Dim form = h.Open()
-            h.WaitFor(Function() form.TextBox1.Text = "OL", 10, "OL")
+            h.WaitFor(Function() form.LB_Value1.Text = "OL", 10, "OL")
             Dim shown As Boolean = form.BAT.Visible
             h.WaitFor(Function() form.BAT.Visible <> shown, 10, "BAT to blink")
         End Using
@@ -45,7 +45,7 @@ Public Class JobTests
             form.CB_COM.SelectedIndex = 1
             h.WaitFor(Function() form.LB_COM.Text.EndsWith("Failed"), 10, "Failed on COM2")
             form.CB_COM.SelectedIndex = 0
-            h.WaitFor(Function() form.LB_COM.Text.EndsWith("Connected") AndAlso form.TextBox1.Text <> "", 30, "Connected again on COM1")
+            h.WaitFor(Function() form.LB_COM.Text.EndsWith("Connected") AndAlso form.LB_Value1.Text <> "", 30, "Connected again on COM1")
             ' A port that opens but has no meter behind it is not taken for the meter just left.
             Dim silent As New TcpListener(IPAddress.Loopback, 0)
             silent.Start()
@@ -68,7 +68,7 @@ Public Class JobTests
             form.TB_Buffer.Text = "2"
             form.BN_Manual.PerformClick()
             h.SetReading("5.3E-08")
-            h.WaitFor(Function() form.TextBox1.Text = "53.00", 10, "the new reading")
+            h.WaitFor(Function() form.LB_Value1.Text = "53.00", 10, "the new reading")
             form.BN_Manual.PerformClick()
             form.BN_Manual.PerformClick()
             Assert.Equal(2, form.ListView1.Items.Count)
@@ -149,7 +149,7 @@ Public Class JobTests
         Using h As New Harness("4.7E-08")
             Dim form = h.Open()
             form.LIM_Rad.Checked = True
-            h.WaitFor(Function() form.LIMUP_LAB.Text = "99999" AndAlso form.LIMLO_LAB.Text = "00000" AndAlso form.TextBox1.Text <> "", 10, "the limits and a reading")
+            h.WaitFor(Function() form.LIMUP_LAB.Text = "99999" AndAlso form.LIMLO_LAB.Text = "00000" AndAlso form.LB_Value1.Text <> "", 10, "the limits and a reading")
             form.BN_Manual.PerformClick()
             form.BN_Manual.PerformClick()
             Assert.Equal(2, form.ListView1.Items.Count)

@@ -7,9 +7,9 @@ Public Class ModeTests
             Dim form = h.Open()
             form.CB_Range1.SelectedIndex = 4
             h.WaitFor(Function() h.Logged("< CONF:CAP 1000n"), 10, "CONF:CAP 1000n")
-            h.WaitFor(Function() form.TextBox1.Text = "047.0", 10, "the reading in the 1000n range: " & form.TextBox1.Text)
+            h.WaitFor(Function() form.LB_Value1.Text = "047.0", 10, "the reading in the 1000n range: " & form.LB_Value1.Text)
             h.SetReading("4.7E-06")
-            h.WaitFor(Function() form.TextBox1.Text = "OL", 10, "overload in the fixed range")
+            h.WaitFor(Function() form.LB_Value1.Text = "OL", 10, "overload in the fixed range")
         End Using
     End Sub
 
@@ -20,7 +20,7 @@ Public Class ModeTests
             form.REL_Rad.Checked = True
             h.WaitFor(Function() form.REL_LAB.Text = "47.00 nF", 10, "the offset: " & form.REL_LAB.Text)
             h.SetReading("5.0E-08")
-            h.WaitFor(Function() form.TextBox1.Text = "3.000" AndAlso form.LB_unit1.Text = "nF", 10, "the relative reading: " & form.TextBox1.Text & form.LB_unit1.Text)
+            h.WaitFor(Function() form.LB_Value1.Text = "3.000" AndAlso form.LB_unit1.Text = "nF", 10, "the relative reading: " & form.LB_Value1.Text & form.LB_unit1.Text)
             form.REL_Rad.Checked = False
             h.WaitFor(Function() h.Logged("< CALC:NULL:STAT OFF"), 10, "NULL off")
         End Using
@@ -51,7 +51,7 @@ Public Class ModeTests
             form.TOL_RANGE.SelectedIndex = 0
             h.WaitFor(Function() h.Logged("< CALC:TOL:RANG 1"), 10, "the 1 % range")
             form.REL_Rad.Checked = True
-            h.WaitFor(Function() h.Logged("< CALC:NULL:OFFS?") AndAlso form.TextBox1.Text = "00.00", 10, "the relative reading: " & form.TextBox1.Text)
+            h.WaitFor(Function() h.Logged("< CALC:NULL:OFFS?") AndAlso form.LB_Value1.Text = "00.00", 10, "the relative reading: " & form.LB_Value1.Text)
             h.SetReading("5.02E-08")
             h.WaitFor(Function() form.TOL_LAB.Text = "0.40 %", 10, "0.40 %: " & form.TOL_LAB.Text)
             form.BN_Manual.PerformClick()

@@ -31,14 +31,14 @@ Public Class RuleTests
         Using form As New Form1()
             Dim stat As String = "00000000000000000000010"
             Dim reply As String = stat & vbCrLf & "+4.70000000E-08" & vbCrLf & """CAP +1.000000E-07,+1.000000E-11""" & vbCrLf
-            SetField(form, "chief_Boolean", 3L)
+            SetField(form, "chief_state", 3L)
             SetField(form, "inputdata", reply.Substring(1))
             [Call](form, "Rx")
-            Assert.Equal(3L, Field(form, "chief_Boolean"))
+            Assert.Equal(3L, Field(form, "chief_state"))
             Assert.Null(Field(form, "fetc1_str"))
             SetField(form, "inputdata", reply)
             [Call](form, "Rx")
-            Assert.Equal(5L, Field(form, "chief_Boolean"))
+            Assert.Equal(5L, Field(form, "chief_state"))
             Assert.Equal("+4.70000000E-08", Field(form, "fetc1_str"))
             Assert.Equal(stat, Field(form, "stat_str"))
             Assert.Equal("""CAP +1.000000E-07,+1.000000E-11""", Field(form, "conf1_str"))
@@ -49,17 +49,17 @@ Public Class RuleTests
     <Fact>
     Public Sub IdentityNeedsFourFieldsAndErrorCodesAreCutOut()
         Using form As New Form1()
-            SetField(form, "chief_Boolean", 1L)
+            SetField(form, "chief_state", 1L)
             SetField(form, "inputdata", "Maker,Model,123" & vbCrLf)
             [Call](form, "Rx")
-            Assert.Equal(1L, Field(form, "chief_Boolean"))
+            Assert.Equal(1L, Field(form, "chief_state"))
             SetField(form, "inputdata", "Maker,Model,123,1.0" & vbCrLf)
             [Call](form, "Rx")
-            Assert.Equal(2L, Field(form, "chief_Boolean"))
+            Assert.Equal(2L, Field(form, "chief_state"))
             SetField(form, "inputdata", "12*E013")
             [Call](form, "CLS_INPUTDATA")
             Assert.Equal("123", Field(form, "inputdata"))
-            Assert.Equal(0L, Field(form, "chief_Boolean"))
+            Assert.Equal(0L, Field(form, "chief_state"))
         End Using
     End Sub
 
@@ -67,11 +67,11 @@ Public Class RuleTests
     Public Sub SilenceDropsTheLinkAfterThreeTimeouts()
         Using form As New Form1()
             form.AxMSComm1.PortOpen = False
-            SetField(form, "chief_Boolean", 3L)
+            SetField(form, "chief_state", 3L)
             SetField(form, "vblf_runtime", 40L)
             [Call](form, "Rx")
             Assert.Equal(3, Field(form, "Connected"))
-            Assert.Equal(0L, Field(form, "chief_Boolean"))
+            Assert.Equal(0L, Field(form, "chief_state"))
         End Using
     End Sub
 
