@@ -141,7 +141,7 @@ End Sub
                 Call Rx()
                 ' The jump happens only after Rx has cleared mod_b and moved chief_state to 1.
                 ' Until then this branch just calls Rx on each tick.
-                If Not mod_b And chief_state = 1 Then GoTo line37
+                If Not mod_b And chief_state = 1 Then GoTo send_idn
             End If
             Exit Sub
         Case 1
@@ -151,38 +151,38 @@ End Sub
                 If delay_b Then Exit Sub
             Else
                 Call Rx()
-                If Not idn_b And chief_state = 2 Then GoTo line13
+                If Not idn_b And chief_state = 2 Then GoTo send_stat
                 Exit Sub
             End If
         Case 2
             If Not stat_b Then
                 If Not delay_b Then delay_t = 970
                 delay()
-                If Not delay_b Then GoTo line13
+                If Not delay_b Then GoTo send_stat
             Else
                 Call Rx()
-                If Not stat_b And chief_state = 3 Then GoTo line22
+                If Not stat_b And chief_state = 3 Then GoTo send_poll
             End If
             Exit Sub
         Case 3
             If Not stat_b Then
                 If Not delay_b Then delay_t = 970
                 delay()
-                If Not delay_b Then GoTo line22
+                If Not delay_b Then GoTo send_poll
             Else
                 Call Rx()
-                If Not stat_b And chief_state = 5 Then GoTo line31
+                If Not stat_b And chief_state = 5 Then GoTo send_conf
             End If
             Exit Sub
         Case 5
             If Not conf1_b Then
                 If Not delay_b Then delay_t = 970
                 delay()
-                If Not delay_b Then GoTo line31
+                If Not delay_b Then GoTo send_conf
             Else
                 Call Rx()
                 Call LOCKRANGE()
-                If Not conf1_b And chief_state = 3 Then GoTo line22
+                If Not conf1_b And chief_state = 3 Then GoTo send_poll
             End If
             Exit Sub
     Case 20
@@ -200,7 +200,7 @@ End Sub
                 REL_Rad.Checked = Not REL_Rad.Checked
                 inputdata = ""
                 chief_state = 3
-                GoTo line22
+                GoTo send_poll
             End If
 
             inputdata = ""
@@ -213,7 +213,7 @@ End Sub
                 Call Rx()
                 ' The status poll resumes only when Rx has cleared FUNC_B and set state 3, and
                 ' rel_str is also non-empty.
-                If Not FUNC_B And rel_str <> "" And chief_state = 3 Then GoTo line22
+                If Not FUNC_B And rel_str <> "" And chief_state = 3 Then GoTo send_poll
       
         End If
         Exit Sub
@@ -232,7 +232,7 @@ End Sub
                 If REL_Rad.Checked Then limhi.Image = Image.FromFile(AppPath & "OFFSET.BMP")
                 inputdata = ""
                 chief_state = 3
-                GoTo line22
+                GoTo send_poll
             End If
 
             inputdata = ""
@@ -242,7 +242,7 @@ End Sub
             End If
         Else
             Call Rx()
-            If Not FUNC_B And rel_str <> "" And chief_state = 3 Then GoTo line22
+            If Not FUNC_B And rel_str <> "" And chief_state = 3 Then GoTo send_poll
             End If
         Exit Sub
     Case 25
@@ -258,7 +258,7 @@ End Sub
 
                 inputdata = ""
                 chief_state = 3
-                GoTo line22
+                GoTo send_poll
             End If
             inputdata = ""
 
@@ -269,7 +269,7 @@ End Sub
         Else
             Call Rx()
 
-            If Not LIMMODE_B And rel_str <> "" And chief_state = 3 Then GoTo line22
+            If Not LIMMODE_B And rel_str <> "" And chief_state = 3 Then GoTo send_poll
 
         End If
         Exit Sub
@@ -283,7 +283,7 @@ End Sub
             If AxMSComm1.PortOpen Then inputdata = inputdata & AxMSComm1.Input
             inputdata = ""
             If (Xon_Xoff = 0) Then
-                ' LIMMODE is sent after a space as the query's argument, and line44 sends the
+                ' LIMMODE is sent after a space as the query's argument, and send_limlo sends the
                 ' lower-limit query the same way.
                 If AxMSComm1.PortOpen Then AxMSComm1.Output = "CALC:LIM:UPP? " & LIMMODE & vbCrLf
                 LIMUP_B = True
@@ -292,18 +292,18 @@ End Sub
             Call Rx()
             ' Once the upper-limit reply moves the state to 31, the lower-limit query goes out in
             ' the same tick, without a wait.
-            If Not LIMUP_B And chief_state = 31 Then GoTo line44
-            If Not LIMUP_B And chief_state = 3 Then GoTo line22
+            If Not LIMUP_B And chief_state = 31 Then GoTo send_limlo
+            If Not LIMUP_B And chief_state = 3 Then GoTo send_poll
         End If
         Exit Sub
     Case 31
         If Not LIMLO_B Then
             If Not delay_b Then delay_t = 970
             delay()
-            If Not delay_b Then GoTo line44
+            If Not delay_b Then GoTo send_limlo
         Else
             Call Rx()
-            If Not LIMLO_B And chief_state = 3 Then GoTo line22
+            If Not LIMLO_B And chief_state = 3 Then GoTo send_poll
         End If
         Exit Sub
     ' These states do nothing here, and read_with stays idle until something else sets
@@ -363,7 +363,7 @@ End Sub
 
 ' Case 1 has no Exit Sub after its wait, so when the wait ends control falls out of the Select
 ' into this block and sends the identity query.
-line37:
+send_idn:
         vblf_runtime = 0
         If AxMSComm1.PortOpen Then inputdata = AxMSComm1.Input
         inputdata = ""
@@ -373,7 +373,7 @@ line37:
         End If
       Exit Sub
 
-line13:
+send_stat:
     vblf_runtime = 0
     If AxMSComm1.PortOpen Then inputdata = AxMSComm1.Input
     inputdata = ""
@@ -383,7 +383,7 @@ line13:
         stat_b = True
     End If
     Exit Sub
-line22:
+send_poll:
     vblf_runtime = 0
     If AxMSComm1.PortOpen Then inputdata = AxMSComm1.Input
     inputdata = ""
@@ -393,7 +393,7 @@ line22:
         stat_b = True
     End If
     Exit Sub
-line31:
+send_conf:
     vblf_runtime = 0
     If AxMSComm1.PortOpen Then inputdata = AxMSComm1.Input
     inputdata = ""
@@ -403,7 +403,7 @@ line31:
         conf1_b = True
     End If
 Exit Sub
-line44:
+send_limlo:
     vblf_runtime = 0
     If AxMSComm1.PortOpen Then inputdata = inputdata & AxMSComm1.Input
     inputdata = ""
