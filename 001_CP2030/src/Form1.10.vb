@@ -375,14 +375,13 @@ Partial Public Class Form1
         On Error Resume Next
 
         Dim clc As Integer
-        ' Style 3 is Yes/No/Cancel. Cancel (2) leaves everything as it is, Yes (6) saves first,
-        ' and No clears without saving.
-        clc = MsgBox("Do you want to save data before clearing data?", 3, "Clear Data?")
+        ' Cancel leaves everything as it is, Yes saves first, and No clears without saving.
+        clc = MsgBox("Do you want to save data before clearing data?", MsgBoxStyle.YesNoCancel, "Clear Data?")
 
 
-        If clc = 2 Then ''Cancel
+        If clc = MsgBoxResult.Cancel Then
             Exit Sub
-        ElseIf clc = 6 Then ''Yes='6
+        ElseIf clc = MsgBoxResult.Yes Then
             Call MU_Save_Click(sender, e)
             ' A save that is cancelled or fails acts as Cancel.
             If Not datasaved Then Exit Sub

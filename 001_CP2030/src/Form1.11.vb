@@ -27,18 +27,17 @@ Partial Public Class Form1
         If datacls = False Then
             Dim answer As Integer
             bo_tol = True
-            ' Style 3 is Yes/No/Cancel. It returns 6 for Yes, 7 for No and 2 for Cancel.
-            answer = MsgBox("Do you want to save data before clearing data?", 3, "Clear Data?")
+            answer = MsgBox("Do you want to save data before clearing data?", MsgBoxStyle.YesNoCancel, "Clear Data?")
             bo_tol = False
             ' Yes saves then clears, No clears without saving. Auto recording is stopped first in
             ' both cases so no reading lands during the save or clear.
-            If answer <> 2 Then
+            If answer <> MsgBoxResult.Cancel Then
                 If AUTORUN_B = True Then
                     Call BN_Stop_Click(sender, e)
                 End If
                 ' bo_tol stays set while the file dialog is open, so the status polls it lets run
                 ' do not uncheck the box. A save that is cancelled or fails acts as Cancel.
-                If answer = 6 Then
+                If answer = MsgBoxResult.Yes Then
                     bo_tol = True
                     Call MU_Save_Click(sender, e)
                     bo_tol = False
@@ -203,13 +202,13 @@ Partial Public Class Form1
         If datacls = False Then
             Dim answer2 As Integer
             bo_lim = True
-            answer2 = MsgBox("Do you want to save data before clearing data?", 3, "Clear Data?")
+            answer2 = MsgBox("Do you want to save data before clearing data?", MsgBoxStyle.YesNoCancel, "Clear Data?")
             bo_lim = False
-            If answer2 <> 2 Then
+            If answer2 <> MsgBoxResult.Cancel Then
                 If AUTORUN_B = True Then
                     Call BN_Stop_Click(sender, e)
                 End If
-                If answer2 = 6 Then
+                If answer2 = MsgBoxResult.Yes Then
                     bo_lim = True
                     Call MU_Save_Click(sender, e)
                     bo_lim = False
@@ -385,13 +384,13 @@ Partial Public Class Form1
         If datacls = False Then
             Dim answer3 As Integer
             bo_rel = True
-            answer3 = MsgBox("Do you want to save data before clearing data?", 3, "Clear Data?")
+            answer3 = MsgBox("Do you want to save data before clearing data?", MsgBoxStyle.YesNoCancel, "Clear Data?")
             bo_rel = False
-            If answer3 <> 2 Then
+            If answer3 <> MsgBoxResult.Cancel Then
                 If AUTORUN_B = True Then
                     Call BN_Stop_Click(sender, e)
                 End If
-                If answer3 = 6 Then
+                If answer3 = MsgBoxResult.Yes Then
                     bo_rel = True
                     Call MU_Save_Click(sender, e)
                     bo_rel = False

@@ -23,9 +23,9 @@ Partial Public Class Form1
 			If REL_Rad.Checked = False And TOL_Rad.Checked = False And LIM_Rad.Checked = False Then
 			Else
 				RANGE1_FOCUS = True
-				' Style 4 gives only Yes and No, so on this path the data is cleared unless a save asked
+				' YesNo gives only Yes and No, so on this path the data is cleared unless a save asked
 				' for did not happen.
-				ret = MsgBox("Do you want to save data before clearing data?", 4, "Clear Data?")
+				ret = MsgBox("Do you want to save data before clearing data?", MsgBoxStyle.YesNo, "Clear Data?")
 				RANGE1_FOCUS = True
 				If ret = MsgBoxResult.Yes Then MU_Save_Click(sender, e)
 				LINKOK = False
@@ -38,8 +38,8 @@ Partial Public Class Form1
 		If datacls = False And CB_Range1.SelectedIndex <> range1mouse Then
 			RANGE1_FOCUS = True
 			If REL_Rad.Checked = False And TOL_Rad.Checked = False And LIM_Rad.Checked = False Then GoTo LoopCtr
-			' Style 3 adds Cancel, which puts back the previous range and keeps the data.
-			ret = MsgBox("Do you want to save data before clearing data?", 3, "Clear Data?")
+			' YesNoCancel adds Cancel, which puts back the previous range and keeps the data.
+			ret = MsgBox("Do you want to save data before clearing data?", MsgBoxStyle.YesNoCancel, "Clear Data?")
 			RANGE1_FOCUS = True
 			
 			If ret <> MsgBoxResult.Cancel Then
@@ -185,11 +185,11 @@ Err_OpenPort:
 	Private Sub MU_About_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MU_About.Click
 		On Error Resume Next
 		If Japan = True Then
-			MsgBox("The software   Version 1.00" & Chr(13) & Chr(10) & "Copyright (c) 2006 BRILAVEL E.E. CORPORATION. All rights reserved.", MsgBoxStyle.OkOnly, Me.Text)
+			MsgBox("The software   Version 1.00" & vbCrLf & "Copyright (c) 2006 BRILAVEL E.E. CORPORATION. All rights reserved.", MsgBoxStyle.OkOnly, Me.Text)
 			box = True
 			Exit Sub
 		End If
-		MsgBox("The software   Version 1.00" & Chr(13) & Chr(10) & "Copyright (c) 2006 Example Labs. All rights reserved.", MsgBoxStyle.OkOnly, Me.Text)
+		MsgBox("The software   Version 1.00" & vbCrLf & "Copyright (c) 2006 Example Labs. All rights reserved.", MsgBoxStyle.OkOnly, Me.Text)
 		box = True
 		
 	End Sub
@@ -231,10 +231,9 @@ Err_OpenPort:
 		Dim i As Long
 		key = e.KeyCode
 		Select Case key
-			Case 9
+			Case System.Windows.Forms.Keys.Tab
 				Exit Sub
-			' Key codes: 46 Delete, 8 Backspace, 96 to 105 keypad digits, 48 to 57 top-row digits.
-			Case 46, 8, 96 To 105, 48 To 57, e.KeyValue > 36 And e.KeyValue < 41
+			Case System.Windows.Forms.Keys.Delete, System.Windows.Forms.Keys.Back, System.Windows.Forms.Keys.NumPad0 To System.Windows.Forms.Keys.NumPad9, System.Windows.Forms.Keys.D0 To System.Windows.Forms.Keys.D9, e.KeyValue > 36 And e.KeyValue < 41
 				If (Len(Me.LIMUP_LAB.Text) = 5) Then 'Input Check
 					Exit Sub
 				End If
@@ -258,11 +257,11 @@ Err_OpenPort:
 		Dim TB As TextBox
 		key = e.KeyCode
 		Select Case key
-			Case 9
+			Case System.Windows.Forms.Keys.Tab
 				GoTo UpDateAveTime
-			Case 46
-			Case 8
-			Case 96 To 105, 48 To 57, 37 To 40
+			Case System.Windows.Forms.Keys.Delete
+			Case System.Windows.Forms.Keys.Back
+			Case System.Windows.Forms.Keys.NumPad0 To System.Windows.Forms.Keys.NumPad9, System.Windows.Forms.Keys.D0 To System.Windows.Forms.Keys.D9, System.Windows.Forms.Keys.Left To System.Windows.Forms.Keys.Down
 				' Values above 65515 typed by digit keys, and any value of 0, go to Input_Clear.
 				If cc > 65515 Then GoTo Input_Clear
             Case Else
@@ -308,31 +307,31 @@ UpDateAveTime:
 		
 		' With the European setting the separator is ";" because numbers use "," as decimal mark.
 		comma = IIf(Europe, ";", ",")
-		obj.Write(("""" & TB_Title.Text & """" & Chr(13) & Chr(10)))
-		obj.Write("-------------------------" & Chr(13) & Chr(10))
-		obj.Write(("""Company:""" & comma & """" & TB_Company.Text & """") & Chr(13) & Chr(10))
-		obj.Write(("""Operator:""" & comma & """" & TB_Operator.Text & """") & Chr(13) & Chr(10))
-		obj.Write(("""Meter:""" & comma & """" & Instrument & """") & Chr(13) & Chr(10))
-		obj.Write(Chr(13) & Chr(10))
+		obj.Write("""" & TB_Title.Text & """" & vbCrLf)
+		obj.Write("-------------------------" & vbCrLf)
+		obj.Write("""Company:""" & comma & """" & TB_Company.Text & """" & vbCrLf)
+		obj.Write("""Operator:""" & comma & """" & TB_Operator.Text & """" & vbCrLf)
+		obj.Write("""Meter:""" & comma & """" & Instrument & """" & vbCrLf)
+		obj.Write(vbCrLf)
 		
-		obj.Write(("""Maximum:""" & comma & """" & MAX_LAB.Text & """" & comma & """" & max_unit1_LAB.Text & """" & Chr(13) & Chr(10)))
-		obj.Write(("""Minimum:""" & comma & """" & MIN_LAB.Text & """" & comma & """" & MIN_unit1_LAB.Text & """" & Chr(13) & Chr(10)))
-		obj.Write(("""Average:""" & comma & """" & avge_lab.Text & """" & comma & """" & avge_unit.Text & """" & Chr(13) & Chr(10)))
+		obj.Write("""Maximum:""" & comma & """" & MAX_LAB.Text & """" & comma & """" & max_unit1_LAB.Text & """" & vbCrLf)
+		obj.Write("""Minimum:""" & comma & """" & MIN_LAB.Text & """" & comma & """" & MIN_unit1_LAB.Text & """" & vbCrLf)
+		obj.Write("""Average:""" & comma & """" & avge_lab.Text & """" & comma & """" & avge_unit.Text & """" & vbCrLf)
 		If offset_lab.Text <> "-----" Then
 			' Splits "value unit" at the first space, e.g. "1.5 nF" gives "1.5 " and "nF".
 			adtxt = Mid(offset_lab.Text, 1, InStr(offset_lab.Text, " "))
 			txt_L = VB.Right(offset_lab.Text, Len(offset_lab.Text) - InStr(offset_lab.Text, " "))
-			obj.Write(("""Relative:""" & comma & """" & adtxt & """" & comma & """" & txt_L & """" & Chr(13) & Chr(10)))
+			obj.Write("""Relative:""" & comma & """" & adtxt & """" & comma & """" & txt_L & """" & vbCrLf)
 		Else
-			obj.Write(("""Relative:""" & comma & """" & offset_lab.Text & """" & Chr(13) & Chr(10)))
+			obj.Write("""Relative:""" & comma & """" & offset_lab.Text & """" & vbCrLf)
 		End If
 		
         If hilimit_lab.Text <> "-----" Then
             lothtxt = Mid(hilimit_lab.Text, 1, InStr(hilimit_lab.Text, " "))
             txt_L = VB.Right(hilimit_lab.Text, Len(hilimit_lab.Text) - InStr(hilimit_lab.Text, " "))
-            obj.Write(("""" & Label17.Text & """" & comma & """" & lothtxt & """" & comma & """" & txt_L & """" & Chr(13) & Chr(10)))
+            obj.Write("""" & Label17.Text & """" & comma & """" & lothtxt & """" & comma & """" & txt_L & """" & vbCrLf)
         Else
-            obj.Write(("""" & Label17.Text & """" & comma & """" & hilimit_lab.Text & """" & Chr(13) & Chr(10)))
+            obj.Write("""" & Label17.Text & """" & comma & """" & hilimit_lab.Text & """" & vbCrLf)
         End If
 
         If lolimit_lab.Text <> "-----" Then
@@ -340,20 +339,20 @@ UpDateAveTime:
             If Label20.Text <> "TOL Range:" Then
                 tolrangetxt = Mid(lolimit_lab.Text, 1, InStr(lolimit_lab.Text, " "))
                 txt_L = VB.Right(lolimit_lab.Text, Len(lolimit_lab.Text) - InStr(lolimit_lab.Text, " "))
-                obj.Write(("""" & Label20.Text & """" & comma & """" & tolrangetxt & """" & comma & """" & txt_L & """" & Chr(13) & Chr(10)))
+                obj.Write("""" & Label20.Text & """" & comma & """" & tolrangetxt & """" & comma & """" & txt_L & """" & vbCrLf)
             Else
-                obj.Write(("""" & Label20.Text & """" & comma & """" & lolimit_lab.Text & """" & Chr(13) & Chr(10)))
+                obj.Write("""" & Label20.Text & """" & comma & """" & lolimit_lab.Text & """" & vbCrLf)
             End If
         Else
-            obj.Write(("""" & Label20.Text & """" & comma & """" & lolimit_lab.Text & """" & Chr(13) & Chr(10)))
+            obj.Write("""" & Label20.Text & """" & comma & """" & lolimit_lab.Text & """" & vbCrLf)
         End If
-        obj.Write(("""Quantity:""" & comma & """" & amount_lab.Text & """" & Chr(13) & Chr(10)))
-        obj.Write(("""Yield Rate:""" & comma & """" & yield_lab.Text & """" & Chr(13) & Chr(10)))
-        obj.Write(Chr(13) & Chr(10))
-        obj.Write(Chr(13) & Chr(10))
-        obj.Write(("""Date:""" & comma & """" & System.DateTime.Now() & """" & Chr(13) & Chr(10)))
-        obj.Write(Chr(13) & Chr(10))
-        obj.Write(("""Index""" & comma & """Value""" & comma & """Unit""" & comma & """Result""" & comma & vbCrLf))
+        obj.Write("""Quantity:""" & comma & """" & amount_lab.Text & """" & vbCrLf)
+        obj.Write("""Yield Rate:""" & comma & """" & yield_lab.Text & """" & vbCrLf)
+        obj.Write(vbCrLf)
+        obj.Write(vbCrLf)
+        obj.Write("""Date:""" & comma & """" & System.DateTime.Now() & """" & vbCrLf)
+        obj.Write(vbCrLf)
+        obj.Write("""Index""" & comma & """Value""" & comma & """Unit""" & comma & """Result""" & comma & vbCrLf)
         maxj = ListView1.Items.Count - 1
         For j = 0 To maxj
 
@@ -376,16 +375,16 @@ UpDateAveTime:
             End If
 
 
-            obj.Write((Math.SplitText(ListView1.Items.Item(j).SubItems(1).Text, comma)))
+            obj.Write(Math.SplitText(ListView1.Items.Item(j).SubItems(1).Text, comma))
 
             ' Rows with an empty Result column end after the unit field.
             If ListView1.Items.Item(j).SubItems(3).Text = "" Then
-                obj.Write((comma))
+                obj.Write(comma)
                 obj.Write(ListView1.Items.Item(j).SubItems(2).Text & vbCrLf)
             Else
-                obj.Write((comma))
+                obj.Write(comma)
                 obj.Write(ListView1.Items.Item(j).SubItems(2).Text)
-                obj.Write((comma))
+                obj.Write(comma)
                 obj.Write(ListView1.Items.Item(j).SubItems(3).Text & vbCrLf)
             End If
         Next j
@@ -412,10 +411,10 @@ UpDateAveTime:
 		' Settings are saved before the prompt, so they are kept even if closing is cancelled.
 		Save_Setting(SettingFile)
 		If ListView1.Items.Count > 0 Then
-			ret = MsgBox("Do you want to save data before exiting the program?", 3, "Exit Program?")
+			ret = MsgBox("Do you want to save data before exiting the program?", MsgBoxStyle.YesNoCancel, "Exit Program?")
 		Else
 			' Without data the Yes/No answer is mapped to No (exit, no save) or Cancel.
-			ret = MsgBox("Do you want to exit the program?", 4, "Exit Program?")
+			ret = MsgBox("Do you want to exit the program?", MsgBoxStyle.YesNo, "Exit Program?")
 			
 			If ret = MsgBoxResult.Yes Then
 				ret = MsgBoxResult.No
@@ -435,11 +434,11 @@ UpDateAveTime:
 					If sender Is Me Then e.Cancel = True
 				Else
 					' "GTL" is sent before End because End ends the process at once.
-					If AxMSComm1.PortOpen = True Then AxMSComm1.Output = "GTL" & Chr(13) & Chr(10)
+					If AxMSComm1.PortOpen = True Then AxMSComm1.Output = "GTL" & vbCrLf
 					End
 				End If
 			Case MsgBoxResult.No
-				If AxMSComm1.PortOpen = True Then AxMSComm1.Output = "GTL" & Chr(13) & Chr(10)
+				If AxMSComm1.PortOpen = True Then AxMSComm1.Output = "GTL" & vbCrLf
 				End
 		End Select
 		ReDo = False
@@ -460,8 +459,8 @@ UpDateAveTime:
 		reader = Nothing
 		' CRLF becomes CR before splitting, so array index i is the line tagged 'i in
 		' Save_Setting.
-		content = Replace(content, Chr(13) & Chr(10), Chr(13))
-		strAry1 = content.Split(Chr(13))
+		content = Replace(content, vbCrLf, vbCr)
+		strAry1 = content.Split(vbCr)
 		' If the file is missing or short, the errors are skipped and the remaining controls keep
 		' their values.
 		Text = strAry1(0)
@@ -480,19 +479,19 @@ UpDateAveTime:
 		On Error Resume Next
 		Dim writer As StreamWriter
 		writer = New StreamWriter(AppPath & file1, False, System.Text.Encoding.Default)
-		writer.Write(Text & Chr(13) & Chr(10)) '0
-		writer.Write(CStr(CB_COM.SelectedIndex) & Chr(13) & Chr(10)) '1
-		writer.Write(CStr(BPS_COM.SelectedIndex) & Chr(13) & Chr(10)) '2
-		writer.Write(CStr(dataset.SelectedIndex) & Chr(13) & Chr(10)) '3
-		writer.Write(Chr(13) & Chr(10)) '4
-		writer.Write(Chr(13) & Chr(10)) '5
-		writer.Write(TB_Buffer.Text & Chr(13) & Chr(10)) '6
-		writer.Write(TB_Title.Text & Chr(13) & Chr(10)) '7
-		writer.Write(TB_Company.Text & Chr(13) & Chr(10)) '8
-		writer.Write(TB_Operator.Text & Chr(13) & Chr(10)) '9
-		writer.Write(Chr(13) & Chr(10)) '10
-		writer.Write(Chr(13) & Chr(10)) '11
-		writer.Write("±" & Chr(13) & Chr(10)) '12
+		writer.Write(Text & vbCrLf) '0
+		writer.Write(CStr(CB_COM.SelectedIndex) & vbCrLf) '1
+		writer.Write(CStr(BPS_COM.SelectedIndex) & vbCrLf) '2
+		writer.Write(CStr(dataset.SelectedIndex) & vbCrLf) '3
+		writer.Write(vbCrLf) '4
+		writer.Write(vbCrLf) '5
+		writer.Write(TB_Buffer.Text & vbCrLf) '6
+		writer.Write(TB_Title.Text & vbCrLf) '7
+		writer.Write(TB_Company.Text & vbCrLf) '8
+		writer.Write(TB_Operator.Text & vbCrLf) '9
+		writer.Write(vbCrLf) '10
+		writer.Write(vbCrLf) '11
+		writer.Write("±" & vbCrLf) '12
 		writer.Close()
 		writer = Nothing
 	End Sub
