@@ -28,10 +28,8 @@ Partial Public Class Form1
                 Dim item As ListViewItem
                 item = .Items.Add(CStr(ListView1.Items.Count + 1))
                 item.EnsureVisible()
-                Dim tmp1 As String
-                tmp1 = LB_unit1.Text
                 item.SubItems.Add(LB_Value1.Text)
-                item.SubItems.Add(tmp1)
+                item.SubItems.Add(LB_unit1.Text)
 
                 If TOL_Rad.Checked = True Or LIM_Rad.Checked = True Then
                     ' When auto recording, the grade comes from tol_stat and lim_stat rather than

@@ -99,8 +99,6 @@ Partial Public Class Form1
     ''' the deviation from nominal, and may start AUTORUN.
     ''' </summary>
     Private Sub OneSecondTimer()
-        Dim sender As Object = Nothing
-        Dim e As System.EventArgs = Nothing
         Dim statusRead As Boolean = False
 
         ' Any failing statement, such as a bitmap missing from AppPath, is skipped and the tick
@@ -155,7 +153,7 @@ Partial Public Class Form1
                 comfailed = True
                 ' The handler is called with sender and e both Nothing, so it must not read
                 ' either.
-                CB_COM_SelectedIndexChanged(sender, e)
+                CB_COM_SelectedIndexChanged(Nothing, Nothing)
 
 
             Case 3
@@ -180,7 +178,7 @@ Partial Public Class Form1
                 RS232.Image = System.Drawing.Image.FromFile(AppPath & "RS232R.BMP")
                 RS232.Visible = Not RS232.Visible
                 comfailed = True
-                CB_COM_SelectedIndexChanged(sender, e)
+                CB_COM_SelectedIndexChanged(Nothing, Nothing)
                 err = True
                 statusRead = True
 
@@ -214,7 +212,7 @@ Partial Public Class Form1
         ElseIf errordata1 = True Then
             PosiCode = PrePosi
             range1mouseb = False
-            CB_Range1_SelectedIndexChanged(sender, e)
+            CB_Range1_SelectedIndexChanged(Nothing, Nothing)
             errordata1 = False
 
         ElseIf Len(stat_str) = 23 Then

@@ -136,8 +136,6 @@ LoopCtr:
 	
 	Private Sub SetInput(ByVal config As String, ByVal range As String)
 		On Error GoTo Err_OpenPort
-		Dim cmd As String
-		Dim rng As String
 
 		' Output below is written only when Xon_Xoff is 0, so with 1 or 3 no command is sent.
 		If Xon_Xoff = 1 Then Xon_Xoff = 3
@@ -145,10 +143,8 @@ LoopCtr:
 		'''''''''''''''''drop down状態　初期設定、キーを押したときを除く''''''''''''''''
 		If CB_Range1.DroppedDown = True And wheel = True Or keyd = True Then Exit Sub
 		If config = "" Then Exit Sub
-		cmd = config
 		If AxMSComm1.PortOpen = True Then
-			rng = range
-			If Xon_Xoff = 0 Then AxMSComm1.Output = cmd & rng & vbCrLf
+			If Xon_Xoff = 0 Then AxMSComm1.Output = config & range & vbCrLf
 		End If
 		
 		Exit Sub
@@ -163,10 +159,9 @@ Err_OpenPort:
 	
 	Private Sub MU_Exit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MU_Exit.Click
 		On Error Resume Next
-		Dim cancel As System.ComponentModel.CancelEventArgs
 		' Form1_Closing sets e.Cancel only when sender is the form, so the Nothing argument is not
 		' read from this menu path.
-		Call Form1_Closing(sender, cancel)
+		Call Form1_Closing(sender, Nothing)
 	End Sub
 	
 	
@@ -254,7 +249,6 @@ Err_OpenPort:
 		' Integer part without sign, e.g. "-12.7" gives 12; text with no leading number gives 0.
 		Dim cc As Integer = CInt(System.Math.Abs(Fix(Val(Me.TB_Buffer.Text))))
 		Dim key As Integer
-		Dim TB As TextBox
 		key = e.KeyCode
 		Select Case key
 			Case System.Windows.Forms.Keys.Tab
@@ -272,7 +266,6 @@ Err_OpenPort:
 		GoTo UpDateAveTime
 		
 Input_Clear: 
-		TB = CType(sender, TextBox)
 UpDateAveTime: 
 		Call CheckBuffer()
 		
